@@ -35,6 +35,8 @@ Public Class stReports
         Dim FindDay, SelectColumn, OrderColum, ChartColumn, ChartOrderColumn As String
         Dim culture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim intMaxTransactionDay, intNumDayOfMonth As Integer
+        ' a Day_ cell read as the number it shows: no thousands separators, (x) negative, a link cell after its last '>'
+        Const DayNumber As String = "REPLACE(REPLACE(REPLACE(SUBSTRING_INDEX(Day_{0},'>',-1),',',''),'(','-'),')','')"
 
         ReDim arrMonth(6)
         arrMonth(0) = Now.Year().ToString()
@@ -182,10 +184,10 @@ Public Class stReports
                 ColumnValue = ColumnValue & ",'" & intRef1.ToString() & "-" & arrMonth(SelMonth - 1) & "'"
             End If
             If intRef1 = 1 Then
-                StrMonthly = "Day_" & intRef1.ToString()
+                StrMonthly = String.Format(DayNumber, intRef1)
                 OtherColumnValue = "Day_" & intRef1.ToString()
             Else
-                StrMonthly = StrMonthly & "+Day_" & intRef1.ToString()
+                StrMonthly = StrMonthly & "+" & String.Format(DayNumber, intRef1)
                 OtherColumnValue = OtherColumnValue & ",Day_" & intRef1.ToString()
             End If
         Next
@@ -195,10 +197,10 @@ Public Class stReports
         Else
             ColumnValue = ",'Date'" & ColumnValue & ",'Total Month'"
         End If
-        strColumns = strColumns & ",TotalMonth decimal(18,4),GroupID int, GroupName varchar(200),ZoneID varchar(200), ZoneName varchar(200),DataGroup varchar(20), PropertyID int, SubGroupID smallint NOT NULL Default '0') TYPE=InnoDB"
+        strColumns = strColumns & ",TotalMonth decimal(18,4),GroupID int, GroupName varchar(200),ZoneID varchar(200), ZoneName varchar(200),DataGroup varchar(20), PropertyID int, SubGroupID smallint NOT NULL Default '0') ENGINE=InnoDB"
         objDB.sqlExecute("DROP TABLE IF EXISTS " & TableName, objCnn)
         objDB.sqlExecute(strColumns, objCnn)
-        strColumnNameDef = strColumnNameDef & ",TotalMonth varchar(255),GroupID varchar(255), GroupName varchar(255),ZoneID varchar(255), ZoneName varchar(255),DataGroup varchar(255), PropertyID varchar(255), SubGroupID varchar(255)) TYPE=InnoDB"
+        strColumnNameDef = strColumnNameDef & ",TotalMonth varchar(255),GroupID varchar(255), GroupName varchar(255),ZoneID varchar(255), ZoneName varchar(255),DataGroup varchar(255), PropertyID varchar(255), SubGroupID varchar(255)) ENGINE=InnoDB"
         objDB.sqlExecute("DROP TABLE IF EXISTS " & TableName & "_Def", objCnn)
         objDB.sqlExecute(strColumnNameDef, objCnn)
 
@@ -554,7 +556,7 @@ Public Class stReports
 
 
         If intMaxTransactionDay > 0 Then
-            objDB.sqlExecute("update " & TableName & " set TotalMonth=Day_" & intMaxTransactionDay.ToString() & " where GroupID IN (2,4,6)", objCnn)
+            objDB.sqlExecute("update " & TableName & " set TotalMonth=" & String.Format(DayNumber, intMaxTransactionDay) & " where GroupID IN (2,4,6)", objCnn)
         End If
 
         dtData2 = objDB.List("select * from " & TableName, objCnn)
