@@ -9,7 +9,7 @@ Public Class ReportTests
     Public Sub New()
         cnn.Open()
         For Each table In {"OrderTransaction", "OrderDetail", "OrderDiscountDetail", "Products", "ProductDept", "ProductGroup", "ProductNewGroupMapping", "ProductNewGroup", "TableNo", "TableZone", "PayDetail", "PayType", "CreditCardType", "PayByCreditMoney", "Report_MonthlySummary_Group", "Members", "Staffs", "DocumentType"}
-            Insert("DELETE FROM " & table)
+            Execute("DELETE FROM " & table)
         Next
         Insert("TableZone", 1, "Hall") : Insert("TableZone", 2, "Garden")
         Insert("TableNo", 1, 1) : Insert("TableNo", 2, 2)
@@ -45,7 +45,10 @@ Public Class ReportTests
     End Sub
 
     Private Sub Insert(ByVal table As String, ByVal ParamArray values() As Object)
-        Dim sql As String = If(values.Length = 0, table, "INSERT INTO " & table & " VALUES (" & String.Join(",", Enumerable.Repeat("?", values.Length)) & ")")
+        Execute("INSERT INTO " & table & " VALUES (" & String.Join(",", Enumerable.Repeat("?", values.Length)) & ")", values)
+    End Sub
+
+    Private Sub Execute(ByVal sql As String, ByVal ParamArray values() As Object)
         Using cmd As New OdbcCommand(sql, cnn)
             For Each value In values
                 cmd.Parameters.AddWithValue("", value)
