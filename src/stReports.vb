@@ -169,7 +169,7 @@ Public Class stReports
         dtMonth = objDB.List("select MAX(SaleDay) As MaxID from DummyMonthlySummarySaleDay_" & StaffID.ToString(), objCnn)
         If Not IsDBNull(dtMonth.Rows(0).Item("MaxID")) Then intMaxTransactionDay = CInt(dtMonth.Rows(0).Item("MaxID"))
 
-        TableName = "DummyMonthlySummary_" & SelMonth.ToString() & "_" & SelYear.ToString()
+        TableName = "DummyMonthlySummary_" & SelMonth.ToString() & "_" & SelYear.ToString() & "_" & StaffID.ToString()
         strColumns = "CREATE TABLE " & TableName & _
                     " (ID int NOT NULL AUTO_INCREMENT UNIQUE,ColumnName varchar(255)"
         strColumnNameDef = "CREATE TABLE " & TableName & "_Def " & _
@@ -611,7 +611,7 @@ Public Class stReports
         If (ViewOption = 0) Then
             sqlStr = "select a.TransactionID, a.ComputerID, sum(payamount) AS TotalPay from paybycreditmoney a group by a.TransactionID, a.ComputerID"
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyCreditMoney", objCnn)
-            objDB.sqlExecute("create table DummyCreditMoney (TransactionID int, ComputerID int, TotalPay decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummyCreditMoney (TransactionID int, ComputerID int, TotalPay decimal(18,4))", objCnn)
             objDB.sqlExecute("insert into DummyCreditMoney " & sqlStr, objCnn)
             sqlStr = "SELECT c.ReceiptYear AS CMReceiptYear,c.ReceiptMonth AS CMReceiptMonth,c.ReceiptID AS CMReceiptID,c.CreditMoneyStatusID,CONCAT(sf1.StaffFirstName, ' ',sf1.StaffLastName) AS PaidStaffName,CONCAT(sf2.StaffFirstName,' ',sf2.StaffLastName) AS VoidStaffName,a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate, e.TotalPay, b.Amount AS TotalCreditMoney, b.PayDetailID,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,c.PayDate AS InsertDate, "
             sqlStr = sqlStr & "SUM(c.PayAmount) AS ThisPeriodPaid,dt.DocumentTypeHeader AS CMDocumentTypeHeader,dt1.DocumentTypeHeader FROM PayByCreditMoney c left outer join OrderTransaction a ON c.TransactionID=a.TransactionID AND c.ComputerID=a.ComputerID left outer join DummyCreditMoney e ON c.TransactionID=e.TransactionID AND c.ComputerID=e.ComputerID left outer join PayDetail b ON c.TransactionID=b.TransactionID AND c.ComputerID=b.ComputerID left outer join Members d ON a.MemberDiscountID=d.MemberID LEFT OUTER JOIN Staffs sf1 ON c.PaidStaffID=sf1.StaffID LEFT OUTER JOIN Staffs sf2 ON c.VoidStaffID=sf2.StaffID left outer join DocumentType dt ON c.DocType=dt.DocumentTypeID AND (c.CMComputerID=dt.ComputerID OR c.ShopID=dt.ShopID) left outer join DocumentType dt1 ON a.DocType=dt1.DocumentTypeID AND (a.CloseComputerID=dt1.ComputerID OR a.ShopID=dt1.ShopID) WHERE b.PayTypeID=5 AND a.Deleted=0 AND dt.LangID=" & LangID.ToString() & " AND dt1.LangID=" & LangID.ToString() & strWhere & " GROUP BY  a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate, e.TotalPay, b.Amount, b.PayDetailID,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,c.PayDate,c.ReceiptYear,c.ReceiptMonth,c.ReceiptID,c.CreditMoneyStatusID,sf1.StaffFirstName,sf1.StaffLastName,sf2.StaffFirstName,sf2.StaffLastName,dt.DocumentTypeHeader,dt1.DocumentTypeHeader Order By " & OrderParam

@@ -3,7 +3,8 @@
 Public Class ReportTests
     Implements IDisposable
 
-    Private ReadOnly cnn As New OdbcConnection(If(Environment.GetEnvironmentVariable("POS_ODBC"), "Driver={MariaDB Unicode};Server=localhost;Database=pos;User=pos;Password=pos;"))
+    Private Shared ReadOnly connection As String = If(Environment.GetEnvironmentVariable("POS_ODBC"), "Driver={MariaDB Unicode};Server=localhost;Database=pos;User=pos;Password=pos;")
+    Private ReadOnly cnn As New OdbcConnection(connection)
     Private ReadOnly reports As New stReports
 
     Public Sub New()
@@ -93,6 +94,14 @@ Public Class ReportTests
         Assert.Equal({"1,200.00", "0.00", "1200.0000"}, Cells(Row(Monthly(11, 1), 1, "Food"), "Day_2", "Day_5", "TotalMonth"))
         Dim report = Monthly(11, 0)
         Assert.Equal({"0.0000", "100.0000"}, {Row(report, 3, "Food")("TotalMonth").ToString(), Row(report, 3, "Drink")("TotalMonth").ToString()})
+        ' a second staff at the same time, on a connection of its own, gets a report of its own
+        Using other As New OdbcConnection(connection)
+            other.Open()
+            Dim byShop = Task.Factory.StartNew(Function() New stReports().MonthlySummaryReport(Nothing, 1, 1, 11, 2026, 2, other), TaskCreationOptions.LongRunning)
+            report = Monthly(11, 0)
+            Assert.Equal("1200.0000", Row(byShop.Result, 1, "Food")("TotalMonth").ToString())
+            Assert.Equal("1500.0000", Row(report, 1, "Food")("TotalMonth").ToString())
+        End Using
     End Sub
 
     <Fact>
@@ -110,6 +119,15 @@ Public Class ReportTests
         Assert.Equal({5, 2}, received.AsEnumerable().Select(Function(r) CInt(r("TransactionID"))))
         Assert.Equal({"58.5000", "Ann Lee", "Bob", "CM", "RC"}, Cells(received.Rows(1), "ThisPeriodPaid", "PaidStaffName", "MemberFirstName", "CMDocumentTypeHeader", "DocumentTypeHeader"))
         Assert.Equal(5, CInt(CreditMoney(0, 0, 2, "").Rows.Cast(Of DataRow).Single()("TransactionID")))
+        ' a second user at the same time, on a connection of its own
+        Using other As New OdbcConnection(connection)
+            other.Open()
+            Dim second = Task.Factory.StartNew(Function() New stReports().CreditMoneyReport(0, "'2026-11-01'", "'2026-12-01'", 0, -1, 1, "", "", other), TaskCreationOptions.LongRunning)
+            received = CreditMoney(0, 0, -1, "")
+            For Each list In {received, second.Result}
+                Assert.Equal({"20.0000", "58.5000"}, list.AsEnumerable().Select(Function(r) r("ThisPeriodPaid").ToString()))
+            Next
+        End Using
     End Sub
 
     <Fact>
