@@ -102,6 +102,10 @@ Public Class ReportTests
             Assert.Equal("1200.0000", Row(byShop.Result, 1, "Food")("TotalMonth").ToString())
             Assert.Equal("1500.0000", Row(report, 1, "Food")("TotalMonth").ToString())
         End Using
+        ' a day whose only bill sells no product of the group type: no sales row to join
+        Bill(6, 2, #11/12/2026#, 2, 3, 10D, 0, {1, 10D, ""})
+        report = Monthly(11, 0)
+        Assert.Equal({"10.00", "10.00"}, {Row(report, 3, "G. Total")("Day_12").ToString(), Row(report, 3, "MISCALCU")("Day_12").ToString()})
     End Sub
 
     <Fact>
