@@ -326,7 +326,7 @@ Public Class stReports
             Else
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
-                strScript = strScript & ValueMiscalcuOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','V',0,100)"
+                strScript = strScript & ValueMiscalcuOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
