@@ -74,6 +74,16 @@ Public Class ReportTests
         Return reports.CreditMoneyReport(view, "'2026-11-01'", "'2026-12-01'", shop, payType, 1, "", zones, cnn)
     End Function
 
+    ' Runs onOther on a second connection while onThis runs on cnn, as two users at once; returns {this, other}.
+    ' LongRunning gives the other its own thread: on the test host's busy pool it would start too late to overlap.
+    Private Function AtOnce(ByVal onOther As Func(Of OdbcConnection, DataTable), ByVal onThis As Func(Of DataTable)) As DataTable()
+        Using other As New OdbcConnection(connection)
+            other.Open()
+            Dim running = Task.Factory.StartNew(Function() onOther(other), TaskCreationOptions.LongRunning)
+            Return {onThis(), running.Result}
+        End Using
+    End Function
+
     <Fact>
     Public Sub MonthlySummaryShowsDaysToDateAndTotals()
         Dim header As DataTable = Nothing
@@ -95,13 +105,9 @@ Public Class ReportTests
         Dim report = Monthly(11, 0)
         Assert.Equal({"0.0000", "100.0000"}, {Row(report, 3, "Food")("TotalMonth").ToString(), Row(report, 3, "Drink")("TotalMonth").ToString()})
         ' a second staff at the same time, on a connection of its own, gets a report of its own
-        Using other As New OdbcConnection(connection)
-            other.Open()
-            Dim byShop = Task.Factory.StartNew(Function() New stReports().MonthlySummaryReport(Nothing, 1, 1, 11, 2026, 2, other), TaskCreationOptions.LongRunning)
-            report = Monthly(11, 0)
-            Assert.Equal("1200.0000", Row(byShop.Result, 1, "Food")("TotalMonth").ToString())
-            Assert.Equal("1500.0000", Row(report, 1, "Food")("TotalMonth").ToString())
-        End Using
+        Dim both = AtOnce(Function(other) New stReports().MonthlySummaryReport(Nothing, 1, 1, 11, 2026, 2, other), Function() Monthly(11, 0))
+        Assert.Equal("1500.0000", Row(both(0), 1, "Food")("TotalMonth").ToString())
+        Assert.Equal("1200.0000", Row(both(1), 1, "Food")("TotalMonth").ToString())
         ' a day whose only bill sells no product of the group type: no sales row to join
         Bill(6, 2, #11/12/2026#, 2, 3, 10D, 0, {1, 10D, ""})
         report = Monthly(11, 0)
@@ -124,14 +130,9 @@ Public Class ReportTests
         Assert.Equal({"58.5000", "Ann Lee", "Bob", "CM", "RC"}, Cells(received.Rows(1), "ThisPeriodPaid", "PaidStaffName", "MemberFirstName", "CMDocumentTypeHeader", "DocumentTypeHeader"))
         Assert.Equal(5, CInt(CreditMoney(0, 0, 2, "").Rows.Cast(Of DataRow).Single()("TransactionID")))
         ' a second user at the same time, on a connection of its own
-        Using other As New OdbcConnection(connection)
-            other.Open()
-            Dim second = Task.Factory.StartNew(Function() New stReports().CreditMoneyReport(0, "'2026-11-01'", "'2026-12-01'", 0, -1, 1, "", "", other), TaskCreationOptions.LongRunning)
-            received = CreditMoney(0, 0, -1, "")
-            For Each list In {received, second.Result}
-                Assert.Equal({"20.0000", "58.5000"}, list.AsEnumerable().Select(Function(r) r("ThisPeriodPaid").ToString()))
-            Next
-        End Using
+        For Each list In AtOnce(Function(other) New stReports().CreditMoneyReport(0, "'2026-11-01'", "'2026-12-01'", 0, -1, 1, "", "", other), Function() CreditMoney(0, 0, -1, ""))
+            Assert.Equal({"20.0000", "58.5000"}, list.AsEnumerable().Select(Function(r) r("ThisPeriodPaid").ToString()))
+        Next
     End Sub
 
     <Fact>
