@@ -9,18 +9,17 @@ Public Class stReports
     Dim getInfo As New CCategory
 
     Public Function MonthlySummaryReport(ByRef TableColumnName As DataTable, ByVal ProductNewGroupType As Integer, ByVal ShopID As Integer, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal StaffID As Integer, ByVal objCnn As OdbcConnection) As DataTable
-        Dim dtList As DataTable
-        Dim ColumnName, ColumnValue, OtherColumnValue, strColumnNameDef As String
+        Dim ColumnValue, OtherColumnValue, strColumnNameDef As String
         Dim TotalAmount, SubTotalAmount As Double
         Dim intDay, intRef1, intRef2, intRef3, intLoop1, intLoop2 As Integer
-        Dim strWhere, sqlStr, strShop As String
+        Dim sqlStr, strShop As String
         Dim strScript As String = ""
         Dim dtData1, dtData2, dtData3, dtData4 As DataTable
         Dim dtData5() As DataRow
         Dim dtMonth As DataTable
         Dim arrMonth() As String
-        Dim SaleMonth, Payment, CCMoney, StrTransBefore, StrTransAfter, FilterStr, MarkChar As String
-        Dim TotalPayment, TotalCCMoney, TotalVAT, TotalServiceCharge, TotalReturnVAT, TotalTransBefore As Double
+        Dim SaleMonth, Payment, CCMoney, StrTransBefore, StrTransAfter, FilterStr As String
+        Dim TotalPayment, TotalCCMoney, TotalTransBefore As Double
         Dim DayPayment, DayCCMoney, CurrentDayPayment, CurrentDayCCMoney, DayVAT, DayServiceCharge, CurrentDayVAT, CurrentDayServiceCharge As Double
         Dim DayMiscalcu, CurrentDayMiscalcu, DayTotalPayment, TotalDayCCMoney As Double
         Dim CurrentDayTransBefore As Double
@@ -37,17 +36,6 @@ Public Class stReports
         Dim intMaxTransactionDay, intNumDayOfMonth As Integer
         ' a Day_ cell read as the number it shows: no thousands separators, (x) negative, a link cell after its last '>'
         Const DayNumber As String = "REPLACE(REPLACE(REPLACE(SUBSTRING_INDEX(Day_{0},'>',-1),',',''),'(','-'),')','')"
-
-        ReDim arrMonth(6)
-        arrMonth(0) = Now.Year().ToString()
-        arrMonth(1) = Now.Month().ToString()
-        arrMonth(2) = Now.Day().ToString()
-        arrMonth(3) = Now.Hour().ToString()
-        arrMonth(4) = Now.Minute().ToString()
-        arrMonth(5) = Now.Second().ToString()
-        arrMonth(6) = Now.Millisecond().ToString()
-        MarkChar = String.Concat(arrMonth)
-
 
         strShop = ""
 
@@ -216,7 +204,6 @@ Public Class stReports
             objDB.sqlExecute(strScript, objCnn)
 
             For intRef2 = 0 To dtData3.Rows().Count() - 1
-                strWhere = ""
                 If dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5 Then
                     dtData2 = objDB.List("select SUM(TotalSale) As TotalSale,SaleDay,SaleMonth,SaleYear from DummyMonthlySummarySale_" + StaffID.ToString() + " where  ProductNewGroupCode='" + dtData3.Rows(intRef2).Item("ProductNewGroupCode") + "' AND ZoneID IN (" + dtData1.Rows(intRef1).Item("ZoneID").ToString() + ") group by SaleDay,SaleMonth,SaleYear", objCnn)
                     TotalAmount = 0
@@ -246,7 +233,6 @@ Public Class stReports
 
             Next
 
-            strWhere = ""
             If dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5 Then
                 strScript = "select SUM(IF(b.TotalSale is NULL,0,b.TotalSale)) As TotalSale,SUM(a.TransactionExcludeVAT) As TransactionExcludeVAT,SUM(a.ServiceCharge) As ServiceCharge,SUM(a.ServiceChargeVAT) As ServiceChargeVAT,SUM(IF(b.TotalSale is NULL,0,b.TotalSale)+a.TransactionExcludeVAT+a.ServiceCharge+a.ServiceChargeVAT) As GrandTotalSale,SUM(IF(c.TotalPayment is NULL,0,c.TotalPayment)) As TotalPayment,SUM(IF(c.TotalPayment is NULL,0,c.TotalPayment)-(IF(b.TotalSale is NULL,0,b.TotalSale)+a.TransactionExcludeVAT+a.ServiceCharge+a.ServiceChargeVAT)) As DiffAmount,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummarySCVAT_" & StaffID.ToString() & " a left outer join DummyMonthlySummarySaleDay_" & StaffID.ToString() & " b ON a.SaleDay=b.SaleDay AND a.SaleMonth=b.SaleMonth AND a.SaleYear=b.SaleYear AND a.ZoneID=b.ZoneID left outer join DummyMonthlySummaryPaymentDay_" & StaffID.ToString() & " c ON a.SaleDay=c.SaleDay AND a.SaleMonth=c.SaleMonth AND a.SaleYear=c.SaleYear AND a.ZoneID=c.ZoneID where a.ZoneID IN (" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & ") group by a.SaleYear,a.SaleMonth,a.SaleDay"
                 dtData2 = objDB.List(strScript, objCnn)
