@@ -32,7 +32,6 @@ Public Class stReports
         Dim ValueMiscalcuOld, ValueServiceOld, ValueVATOld, ValueGrandTotalOld As String
         Dim intMonth, intYear, NextMonth, NextYear As Integer
         Dim FindDay, SelectColumn, OrderColum, ChartColumn, ChartOrderColumn As String
-        Dim culture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim intMaxTransactionDay, intNumDayOfMonth As Integer
         ' a Day_ cell read as the number it shows: no thousands separators, (x) negative, a link cell after its last '>'
         Const DayNumber As String = "REPLACE(REPLACE(REPLACE(SUBSTRING_INDEX(Day_{0},'>',-1),',',''),'(','-'),')','')"
@@ -370,12 +369,12 @@ Public Class stReports
                                 StrHour = DateTimeUtil.FormatDate(1, intDay, SelYear)
                                 StartDate = New Date(SelYear, intDay, Date.DaysInMonth(SelYear, intDay), 0, 0, 0)
                                 StartDate = DateAdd("d", 1, StartDate)
-                                StrMinute = DateTimeUtil.FormatDate(Day(StartDate), Month(StartDate), StartDate.ToString("yyyy", culture))
+                                StrMinute = DateTimeUtil.FormatDate(Day(StartDate), Month(StartDate), Year(StartDate))
                             Else
                                 StrHour = DateTimeUtil.FormatDate(intDay, SelMonth, SelYear)
                                 EndDate = New Date(SelYear, SelMonth, intDay, 0, 0, 0)
                                 EndDate = DateAdd("d", 1, EndDate)
-                                StrMinute = DateTimeUtil.FormatDate(Day(EndDate), Month(EndDate), EndDate.ToString("yyyy", culture))
+                                StrMinute = DateTimeUtil.FormatDate(Day(EndDate), Month(EndDate), Year(EndDate))
                             End If
                             StrTransAfter = StrTransAfter & ",'<a class=""linkGrayS"" href=""../Reports/report_creditmoney_zone.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString() & "&ZoneID=" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "&StartDate=" & Replace(StrHour, "'", "''") & "&EndDate=" & Replace(StrMinute, "'", "''") & """ target=""_new"">" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
                         Else
