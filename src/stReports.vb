@@ -289,42 +289,42 @@ Public Class stReports
 
                 Next
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
                 strScript = strScript & ValueMiscalcu & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('SERV. CH'"
                 strScript = strScript & ValueService & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','S',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('VAT'"
                 strScript = strScript & ValueVAT & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','V',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('G. Total'"
                 strScript = strScript & ValueGrandTotal & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','G',2,200)"
                 objDB.sqlExecute(strScript, objCnn)
             Else
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
                 strScript = strScript & ValueMiscalcuOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('SERV. CH'"
                 strScript = strScript & ValueServiceOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','S',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('VAT'"
                 strScript = strScript & ValueVATOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','V',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ""
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('G. Total'"
                 strScript = strScript & ValueGrandTotalOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','G',2,200)"
                 objDB.sqlExecute(strScript, objCnn)
