@@ -11,12 +11,12 @@ Public Class stReports
     Public Function MonthlySummaryReport(ByRef TableColumnName As DataTable, ByVal ProductNewGroupType As Integer, ByVal ShopID As Integer, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal StaffID As Integer, ByVal objCnn As OdbcConnection) As DataTable
         Dim ColumnValue, OtherColumnValue, strColumnNameDef As String
         Dim TotalAmount, SubTotalAmount As Double
-        Dim intDay, intRef1, intRef2, intRef3, intLoop1, intLoop2 As Integer
+        Dim intDay, intGroup, intNewGroup, intReturnRow, intPayType, intPaymentRow As Integer
         Dim sqlStr, strShop As String
         Dim strScript As String = ""
-        Dim dtData1, dtData2, dtData3, dtData4 As DataTable
-        Dim dtData5() As DataRow
-        Dim dtMonth As DataTable
+        Dim dtGroups, dtData, dtNewGroups, dtPayTypes As DataTable
+        Dim DayRows() As DataRow
+        Dim dtMaxDay As DataTable
         Dim arrMonth() As String
         Dim SaleMonth, Payment, CCMoney, StrTransBefore, StrTransAfter, FilterStr As String
         Dim TotalPayment, TotalCCMoney, TotalTransBefore As Double
@@ -153,8 +153,8 @@ Public Class stReports
         arrMonth(10) = "Nov"
         arrMonth(11) = "Dec"
 
-        dtMonth = objDB.List("select MAX(SaleDay) As MaxID from DummyMonthlySummarySaleDay_" & StaffID.ToString(), objCnn)
-        If Not IsDBNull(dtMonth.Rows(0).Item("MaxID")) Then intMaxTransactionDay = CInt(dtMonth.Rows(0).Item("MaxID"))
+        dtMaxDay = objDB.List("select MAX(SaleDay) As MaxID from DummyMonthlySummarySaleDay_" & StaffID.ToString(), objCnn)
+        If Not IsDBNull(dtMaxDay.Rows(0).Item("MaxID")) Then intMaxTransactionDay = CInt(dtMaxDay.Rows(0).Item("MaxID"))
 
         TableName = "DummyMonthlySummary_" & SelMonth.ToString() & "_" & SelYear.ToString() & "_" & StaffID.ToString()
         strColumns = "CREATE TABLE " & TableName & _
@@ -162,20 +162,20 @@ Public Class stReports
         strColumnNameDef = "CREATE TABLE " & TableName & "_Def " & _
                             "(ID varchar(255),ColumnName varchar(255)"
 
-        For intRef1 = 1 To intNumDayOfMonth
-            strColumns = strColumns & ",Day_" & intRef1.ToString() & " varchar(255) NOT NULL DEFAULT '0.00'"
-            strColumnNameDef = strColumnNameDef & ",Day_" & intRef1.ToString() & " varchar(255)"
+        For intDay = 1 To intNumDayOfMonth
+            strColumns = strColumns & ",Day_" & intDay.ToString() & " varchar(255) NOT NULL DEFAULT '0.00'"
+            strColumnNameDef = strColumnNameDef & ",Day_" & intDay.ToString() & " varchar(255)"
             If SelMonth = 0 Then
-                ColumnValue = ColumnValue & ",'" & arrMonth(intRef1 - 1) & "-" & SelYear.ToString() & "'"
+                ColumnValue = ColumnValue & ",'" & arrMonth(intDay - 1) & "-" & SelYear.ToString() & "'"
             Else
-                ColumnValue = ColumnValue & ",'" & intRef1.ToString() & "-" & arrMonth(SelMonth - 1) & "'"
+                ColumnValue = ColumnValue & ",'" & intDay.ToString() & "-" & arrMonth(SelMonth - 1) & "'"
             End If
-            If intRef1 = 1 Then
-                StrMonthly = String.Format(DayNumber, intRef1)
-                OtherColumnValue = "Day_" & intRef1.ToString()
+            If intDay = 1 Then
+                StrMonthly = String.Format(DayNumber, intDay)
+                OtherColumnValue = "Day_" & intDay.ToString()
             Else
-                StrMonthly = StrMonthly & "+" & String.Format(DayNumber, intRef1)
-                OtherColumnValue = OtherColumnValue & ",Day_" & intRef1.ToString()
+                StrMonthly = StrMonthly & "+" & String.Format(DayNumber, intDay)
+                OtherColumnValue = OtherColumnValue & ",Day_" & intDay.ToString()
             End If
         Next
 
@@ -195,25 +195,25 @@ Public Class stReports
         objDB.sqlExecute(strScript, objCnn)
         TableColumnName = objDB.List("select * from " & TableName & "_Def", objCnn)
 
-        dtData1 = objDB.List("select * from Report_MonthlySummary_Group order by GroupID,ZoneID", objCnn)
-        dtData3 = objDB.List("select * from ProductNewGroup where ProductNewGroupType=" & ProductNewGroupType.ToString() & " order by ProductNewGroupOrdering", objCnn)
-        Dim NewGroupValue(dtData3.Rows().Count()) As String
-        For intRef1 = 0 To dtData1.Rows().Count() - 1
-            strScript = "INSERT INTO " & TableName & " (ColumnName,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID) values ('" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "'," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','',1)"
+        dtGroups = objDB.List("select * from Report_MonthlySummary_Group order by GroupID,ZoneID", objCnn)
+        dtNewGroups = objDB.List("select * from ProductNewGroup where ProductNewGroupType=" & ProductNewGroupType.ToString() & " order by ProductNewGroupOrdering", objCnn)
+        Dim NewGroupValue(dtNewGroups.Rows().Count()) As String
+        For intGroup = 0 To dtGroups.Rows().Count() - 1
+            strScript = "INSERT INTO " & TableName & " (ColumnName,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID) values ('" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "'," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','',1)"
             objDB.sqlExecute(strScript, objCnn)
 
-            For intRef2 = 0 To dtData3.Rows().Count() - 1
-                If dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5 Then
-                    dtData2 = objDB.List("select SUM(TotalSale) As TotalSale,SaleDay,SaleMonth,SaleYear from DummyMonthlySummarySale_" + StaffID.ToString() + " where  ProductNewGroupCode='" + dtData3.Rows(intRef2).Item("ProductNewGroupCode") + "' AND ZoneID IN (" + dtData1.Rows(intRef1).Item("ZoneID").ToString() + ") group by SaleDay,SaleMonth,SaleYear", objCnn)
+            For intNewGroup = 0 To dtNewGroups.Rows().Count() - 1
+                If dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5 Then
+                    dtData = objDB.List("select SUM(TotalSale) As TotalSale,SaleDay,SaleMonth,SaleYear from DummyMonthlySummarySale_" + StaffID.ToString() + " where  ProductNewGroupCode='" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "' AND ZoneID IN (" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + ") group by SaleDay,SaleMonth,SaleYear", objCnn)
                     TotalAmount = 0
                     SubGroupValue = ""
-                    NewGroupValue(intRef2) = ""
+                    NewGroupValue(intNewGroup) = ""
                     For intDay = 1 To intNumDayOfMonth
                         sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                        dtData5 = dtData2.Select(sqlStr)
-                        If dtData5.GetUpperBound(0) >= 0 Then
-                            SubTotalAmount = dtData5(0).Item("TotalSale")
-                            TotalAmount = TotalAmount + dtData5(0).Item("TotalSale")
+                        DayRows = dtData.Select(sqlStr)
+                        If DayRows.GetUpperBound(0) >= 0 Then
+                            SubTotalAmount = DayRows(0).Item("TotalSale")
+                            TotalAmount = TotalAmount + DayRows(0).Item("TotalSale")
                         Else
                             SubTotalAmount = 0
                             If intDay > intMaxTransactionDay Then
@@ -221,20 +221,20 @@ Public Class stReports
                             End If
                         End If
                         SubGroupValue = SubGroupValue & ",'" & Format(SubTotalAmount, "##,##0.00;(##,##0.00)") & "'"
-                        NewGroupValue(intRef2) = NewGroupValue(intRef2) & ",'" & Format(TotalAmount, "##,##0.00;(##,##0.00)") & "'"
+                        NewGroupValue(intNewGroup) = NewGroupValue(intNewGroup) & ",'" & Format(TotalAmount, "##,##0.00;(##,##0.00)") & "'"
                     Next
-                    strScript = "INSERT INTO " + TableName + " (ColumnName," + OtherColumnValue + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtData3.Rows(intRef2).Item("ProductNewGroupName"), "'", "''") + "'" + SubGroupValue + "," + dtData1.Rows(intRef1).Item("GroupID").ToString() + ",'" + Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") + "','" + dtData1.Rows(intRef1).Item("ZoneID").ToString() + "','" + Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") + "','" + dtData3.Rows(intRef2).Item("ProductNewGroupCode") + "',0," + dtData3.Rows(intRef2).Item("SubGroupID").ToString() + ")"
+                    strScript = "INSERT INTO " + TableName + " (ColumnName," + OtherColumnValue + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + SubGroupValue + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
                     objDB.sqlExecute(strScript, objCnn)
                 Else
-                    strScript = "INSERT INTO " + TableName + " (ColumnName," + OtherColumnValue + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtData3.Rows(intRef2).Item("ProductNewGroupName"), "'", "''") + "'" + NewGroupValue(intRef2) + "," + dtData1.Rows(intRef1).Item("GroupID").ToString() + ",'" + Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") + "','" + dtData1.Rows(intRef1).Item("ZoneID").ToString() + "','" + Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") + "','" + dtData3.Rows(intRef2).Item("ProductNewGroupCode") + "',0," + dtData3.Rows(intRef2).Item("SubGroupID").ToString() + ")"
+                    strScript = "INSERT INTO " + TableName + " (ColumnName," + OtherColumnValue + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + NewGroupValue(intNewGroup) + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
 
             Next
 
-            If dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5 Then
-                strScript = "select SUM(IF(b.TotalSale is NULL,0,b.TotalSale)) As TotalSale,SUM(a.TransactionExcludeVAT) As TransactionExcludeVAT,SUM(a.ServiceCharge) As ServiceCharge,SUM(a.ServiceChargeVAT) As ServiceChargeVAT,SUM(IF(b.TotalSale is NULL,0,b.TotalSale)+a.TransactionExcludeVAT+a.ServiceCharge+a.ServiceChargeVAT) As GrandTotalSale,SUM(IF(c.TotalPayment is NULL,0,c.TotalPayment)) As TotalPayment,SUM(IF(c.TotalPayment is NULL,0,c.TotalPayment)-(IF(b.TotalSale is NULL,0,b.TotalSale)+a.TransactionExcludeVAT+a.ServiceCharge+a.ServiceChargeVAT)) As DiffAmount,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummarySCVAT_" & StaffID.ToString() & " a left outer join DummyMonthlySummarySaleDay_" & StaffID.ToString() & " b ON a.SaleDay=b.SaleDay AND a.SaleMonth=b.SaleMonth AND a.SaleYear=b.SaleYear AND a.ZoneID=b.ZoneID left outer join DummyMonthlySummaryPaymentDay_" & StaffID.ToString() & " c ON a.SaleDay=c.SaleDay AND a.SaleMonth=c.SaleMonth AND a.SaleYear=c.SaleYear AND a.ZoneID=c.ZoneID where a.ZoneID IN (" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & ") group by a.SaleYear,a.SaleMonth,a.SaleDay"
-                dtData2 = objDB.List(strScript, objCnn)
+            If dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5 Then
+                strScript = "select SUM(IF(b.TotalSale is NULL,0,b.TotalSale)) As TotalSale,SUM(a.TransactionExcludeVAT) As TransactionExcludeVAT,SUM(a.ServiceCharge) As ServiceCharge,SUM(a.ServiceChargeVAT) As ServiceChargeVAT,SUM(IF(b.TotalSale is NULL,0,b.TotalSale)+a.TransactionExcludeVAT+a.ServiceCharge+a.ServiceChargeVAT) As GrandTotalSale,SUM(IF(c.TotalPayment is NULL,0,c.TotalPayment)) As TotalPayment,SUM(IF(c.TotalPayment is NULL,0,c.TotalPayment)-(IF(b.TotalSale is NULL,0,b.TotalSale)+a.TransactionExcludeVAT+a.ServiceCharge+a.ServiceChargeVAT)) As DiffAmount,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummarySCVAT_" & StaffID.ToString() & " a left outer join DummyMonthlySummarySaleDay_" & StaffID.ToString() & " b ON a.SaleDay=b.SaleDay AND a.SaleMonth=b.SaleMonth AND a.SaleYear=b.SaleYear AND a.ZoneID=b.ZoneID left outer join DummyMonthlySummaryPaymentDay_" & StaffID.ToString() & " c ON a.SaleDay=c.SaleDay AND a.SaleMonth=c.SaleMonth AND a.SaleYear=c.SaleYear AND a.ZoneID=c.ZoneID where a.ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") group by a.SaleYear,a.SaleMonth,a.SaleDay"
+                dtData = objDB.List(strScript, objCnn)
 
                 ValueMiscalcu = ""
                 ValueService = ""
@@ -250,19 +250,19 @@ Public Class stReports
                 ValueGrandTotalOld = ""
                 For intDay = 1 To intNumDayOfMonth
                     sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                    dtData5 = dtData2.Select(sqlStr)
-                    If dtData5.GetUpperBound(0) >= 0 Then
-                        DayMiscalcu = dtData5(0).Item("DiffAmount")
-                        CurrentDayMiscalcu = CurrentDayMiscalcu + dtData5(0).Item("DiffAmount")
+                    DayRows = dtData.Select(sqlStr)
+                    If DayRows.GetUpperBound(0) >= 0 Then
+                        DayMiscalcu = DayRows(0).Item("DiffAmount")
+                        CurrentDayMiscalcu = CurrentDayMiscalcu + DayRows(0).Item("DiffAmount")
 
-                        DayServiceCharge = dtData5(0).Item("ServiceCharge")
-                        CurrentDayServiceCharge = CurrentDayServiceCharge + dtData5(0).Item("ServiceCharge")
+                        DayServiceCharge = DayRows(0).Item("ServiceCharge")
+                        CurrentDayServiceCharge = CurrentDayServiceCharge + DayRows(0).Item("ServiceCharge")
 
-                        DayVAT = dtData5(0).Item("TransactionExcludeVAT") + dtData5(0).Item("ServiceChargeVAT")
-                        CurrentDayVAT = CurrentDayVAT + (dtData5(0).Item("TransactionExcludeVAT") + dtData5(0).Item("ServiceChargeVAT"))
+                        DayVAT = DayRows(0).Item("TransactionExcludeVAT") + DayRows(0).Item("ServiceChargeVAT")
+                        CurrentDayVAT = CurrentDayVAT + (DayRows(0).Item("TransactionExcludeVAT") + DayRows(0).Item("ServiceChargeVAT"))
 
-                        DayPayment = dtData5(0).Item("TotalPayment")
-                        CurrentDayPayment = CurrentDayPayment + dtData5(0).Item("TotalPayment")
+                        DayPayment = DayRows(0).Item("TotalPayment")
+                        CurrentDayPayment = CurrentDayPayment + DayRows(0).Item("TotalPayment")
                     Else
                         DayMiscalcu = 0
                         DayServiceCharge = 0
@@ -291,71 +291,71 @@ Public Class stReports
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
-                strScript = strScript & ValueMiscalcu & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','M',0,100)"
+                strScript = strScript & ValueMiscalcu & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('SERV. CH'"
-                strScript = strScript & ValueService & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','S',0,100)"
+                strScript = strScript & ValueService & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','S',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('VAT'"
-                strScript = strScript & ValueVAT & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','V',0,100)"
+                strScript = strScript & ValueVAT & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','V',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('G. Total'"
-                strScript = strScript & ValueGrandTotal & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','G',2,200)"
+                strScript = strScript & ValueGrandTotal & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','G',2,200)"
                 objDB.sqlExecute(strScript, objCnn)
             Else
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
-                strScript = strScript & ValueMiscalcuOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','M',0,100)"
+                strScript = strScript & ValueMiscalcuOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('SERV. CH'"
-                strScript = strScript & ValueServiceOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','S',0,100)"
+                strScript = strScript & ValueServiceOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','S',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('VAT'"
-                strScript = strScript & ValueVATOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','V',0,100)"
+                strScript = strScript & ValueVATOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','V',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('G. Total'"
-                strScript = strScript & ValueGrandTotalOld & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','G',2,200)"
+                strScript = strScript & ValueGrandTotalOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','G',2,200)"
                 objDB.sqlExecute(strScript, objCnn)
             End If
 
-            strScript = "INSERT INTO " & TableName & " (ColumnName,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID) values ('DETAIL'," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','',3)"
+            strScript = "INSERT INTO " & TableName & " (ColumnName,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID) values ('DETAIL'," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','',3)"
             objDB.sqlExecute(strScript, objCnn)
 
             StrTransBefore = ""
-            If dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5 Then
-                dtData4 = objDB.List("select count(*),PayTypeID,CCTypeID,PayTypeName,CCTypeName,IF(CCTypeName is NULL,PayTypeName,CCTypeName) As DisplayName from DummyMonthlySummaryPayment_" & StaffID.ToString() & " group by PayTypeID,CCTypeID,PayTypeName,CCTypeName order by PayTypeID,CCTypeID", objCnn)
-                dtData2 = objDB.List("select * from DummyMonthlySummaryPayment_" & StaffID.ToString(), objCnn)
+            If dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5 Then
+                dtPayTypes = objDB.List("select count(*),PayTypeID,CCTypeID,PayTypeName,CCTypeName,IF(CCTypeName is NULL,PayTypeName,CCTypeName) As DisplayName from DummyMonthlySummaryPayment_" & StaffID.ToString() & " group by PayTypeID,CCTypeID,PayTypeName,CCTypeName order by PayTypeID,CCTypeID", objCnn)
+                dtData = objDB.List("select * from DummyMonthlySummaryPayment_" & StaffID.ToString(), objCnn)
                 Payment = ""
 
-                For intLoop1 = 0 To dtData4.Rows().Count() - 1
+                For intPayType = 0 To dtPayTypes.Rows().Count() - 1
                     StrTransAfter = ""
                     TotalTransBefore = 0
                     SaleMonth = ""
 
                     For intDay = 1 To intNumDayOfMonth
-                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtData4.Rows(intLoop1).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtData4.Rows(intLoop1).Item("CCTypeID").ToString()
+                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
 
-                        dtData5 = dtData2.Select(sqlStr)
-                        If dtData5.GetUpperBound(0) >= 0 Then
-                            For intLoop2 = 0 To dtData5.GetUpperBound(0)
-                                If intLoop2 = 0 Then
-                                    CurrentDayTransBefore = dtData5(intLoop2).Item("TotalPayment")
+                        DayRows = dtData.Select(sqlStr)
+                        If DayRows.GetUpperBound(0) >= 0 Then
+                            For intPaymentRow = 0 To DayRows.GetUpperBound(0)
+                                If intPaymentRow = 0 Then
+                                    CurrentDayTransBefore = DayRows(intPaymentRow).Item("TotalPayment")
                                 Else
-                                    CurrentDayTransBefore = CurrentDayTransBefore + dtData5(intLoop2).Item("TotalPayment")
+                                    CurrentDayTransBefore = CurrentDayTransBefore + DayRows(intPaymentRow).Item("TotalPayment")
                                 End If
-                                TotalTransBefore = TotalTransBefore + dtData5(intLoop2).Item("TotalPayment")
+                                TotalTransBefore = TotalTransBefore + DayRows(intPaymentRow).Item("TotalPayment")
                             Next
                         Else
                             CurrentDayTransBefore = 0
@@ -364,7 +364,7 @@ Public Class stReports
                             End If
                         End If
 
-                        If (dtData4.Rows(intLoop1).Item("PayTypeID") = 5) Then
+                        If (dtPayTypes.Rows(intPayType).Item("PayTypeID") = 5) Then
                             If (SelMonth = 0) Then
                                 StrHour = DateTimeUtil.FormatDate(1, intDay, SelYear)
                                 StartDate = New Date(SelYear, intDay, Date.DaysInMonth(SelYear, intDay), 0, 0, 0)
@@ -376,19 +376,19 @@ Public Class stReports
                                 EndDate = DateAdd("d", 1, EndDate)
                                 StrMinute = DateTimeUtil.FormatDate(Day(EndDate), Month(EndDate), Year(EndDate))
                             End If
-                            StrTransAfter = StrTransAfter & ",'<a class=""linkGrayS"" href=""../Reports/report_creditmoney_zone.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString() & "&ZoneID=" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "&StartDate=" & Replace(StrHour, "'", "''") & "&EndDate=" & Replace(StrMinute, "'", "''") & """ target=""_new"">" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
+                            StrTransAfter = StrTransAfter & ",'<a class=""linkGrayS"" href=""../Reports/report_creditmoney_zone.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString() & "&ZoneID=" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "&StartDate=" & Replace(StrHour, "'", "''") & "&EndDate=" & Replace(StrMinute, "'", "''") & """ target=""_new"">" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
                         Else
                             StrTransAfter = StrTransAfter & ",'" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
                         End If
                         SaleMonth = SaleMonth & ",'" & Format(TotalTransBefore, "##,##0.00;(##,##0.00)") & "'"
                     Next
 
-                    If (intLoop1 > 0) Then
+                    If (intPayType > 0) Then
                         StrTransBefore = StrTransBefore & ","
                         Payment = Payment & ","
                     End If
-                    StrTransBefore += "('" + dtData4.Rows(intLoop1).Item("DisplayName") + "'" + StrTransAfter + "," + dtData1.Rows(intRef1).Item("GroupID").ToString() + ",'" + Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") + "','" + dtData1.Rows(intRef1).Item("ZoneID").ToString() + "','" + Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") + "','P',0,300)"
-                    Payment += "('" + dtData4.Rows(intLoop1).Item("DisplayName") + "'" + SaleMonth + "," + dtData1.Rows(intRef1 + 1).Item("GroupID").ToString() + ",'" + Replace(dtData1.Rows(intRef1 + 1).Item("ReportGroupName"), "'", "''") + "','" + dtData1.Rows(intRef1 + 1).Item("ZoneID").ToString() + "','" + Replace(dtData1.Rows(intRef1 + 1).Item("ZoneName"), "'", "''") + "','P',0,300)"
+                    StrTransBefore += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + StrTransAfter + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','P',0,300)"
+                    Payment += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + SaleMonth + "," + dtGroups.Rows(intGroup + 1).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup + 1).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup + 1).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup + 1).Item("ZoneName"), "'", "''") + "','P',0,300)"
                 Next
 
                 If StrTransBefore <> "" Then
@@ -403,19 +403,19 @@ Public Class stReports
                 End If
             End If
 
-            If (dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5) Then
-                strScript = "select SUM(a.TotalPayment) As TotalPayment,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummaryPaymentDay_" & StaffID.ToString() & " a where a.ZoneID IN (" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & ") group by a.SaleDay,a.SaleMonth,a.SaleYear order by a.SaleYear,a.SaleMonth,a.SaleDay"
-                dtData2 = objDB.List(strScript, objCnn)
+            If (dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5) Then
+                strScript = "select SUM(a.TotalPayment) As TotalPayment,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummaryPaymentDay_" & StaffID.ToString() & " a where a.ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") group by a.SaleDay,a.SaleMonth,a.SaleYear order by a.SaleYear,a.SaleMonth,a.SaleDay"
+                dtData = objDB.List(strScript, objCnn)
                 ValueTP = ""
                 ValueRCP = ""
                 TotalPayment = 0
-                If dtData2.Rows.Count > 0 Then
+                If dtData.Rows.Count > 0 Then
                     For intDay = 1 To intNumDayOfMonth
                         sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                        dtData5 = dtData2.Select(sqlStr)
-                        If dtData5.GetUpperBound(0) >= 0 Then
-                            DayTotalPayment = dtData5(0).Item("TotalPayment")
-                            TotalPayment = TotalPayment + dtData5(0).Item("TotalPayment")
+                        DayRows = dtData.Select(sqlStr)
+                        If DayRows.GetUpperBound(0) >= 0 Then
+                            DayTotalPayment = DayRows(0).Item("TotalPayment")
+                            TotalPayment = TotalPayment + DayRows(0).Item("TotalPayment")
                         Else
                             DayTotalPayment = 0
                             If intDay > intMaxTransactionDay Then
@@ -425,43 +425,43 @@ Public Class stReports
                         ValueTP = ValueTP & ",'" & Format(DayTotalPayment, "##,##0.00;(##,##0.00)") & "'"
                         ValueRCP = ValueRCP & ",'" & Format(TotalPayment, "##,##0.00;(##,##0.00)") & "'"
                     Next
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueTP & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','PS',2,300)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
                     objDB.sqlExecute(strScript, objCnn)
 
                 End If
             Else
                 If ValueRCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueRCP & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','PS',2,300)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueRCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
 
 
-            strScript = "INSERT INTO " & TableName & " (ColumnName,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID) values ('RETURN BILLS'," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','',3)"
+            strScript = "INSERT INTO " & TableName & " (ColumnName,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID) values ('RETURN BILLS'," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','',3)"
             objDB.sqlExecute(strScript, objCnn)
 
             'Transaction Credit Money (Return)---------------------
             ValueReturn = ""
-            If dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5 Then
-                dtData4 = objDB.List("select count(*),PayTypeID,IF(CCTypeID is NULL,0,CCTypeID) As CCTypeID,PayTypeName,CCTypeName,IF(CCTypeName is NULL,PayTypeName,CCTypeName) As DisplayName from DummyMonthlySummaryCCMoney_" & StaffID.ToString() & " group by PayTypeID,CCTypeID,PayTypeName,CCTypeName order by PayTypeID,CCTypeID", objCnn)
-                dtData2 = objDB.List("select * from DummyMonthlySummaryCCMoney_" & StaffID.ToString(), objCnn)
+            If dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5 Then
+                dtPayTypes = objDB.List("select count(*),PayTypeID,IF(CCTypeID is NULL,0,CCTypeID) As CCTypeID,PayTypeName,CCTypeName,IF(CCTypeName is NULL,PayTypeName,CCTypeName) As DisplayName from DummyMonthlySummaryCCMoney_" & StaffID.ToString() & " group by PayTypeID,CCTypeID,PayTypeName,CCTypeName order by PayTypeID,CCTypeID", objCnn)
+                dtData = objDB.List("select * from DummyMonthlySummaryCCMoney_" & StaffID.ToString(), objCnn)
                 ValueReturnCCP = ""
-                For intLoop1 = 0 To dtData4.Rows().Count() - 1
+                For intPayType = 0 To dtPayTypes.Rows().Count() - 1
                     ValueCCMoney = ""
                     TotalCCMoney = 0
                     CCMoney = ""
 
                     For intDay = 1 To intNumDayOfMonth
-                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtData4.Rows(intLoop1).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtData4.Rows(intLoop1).Item("CCTypeID").ToString()
-                        dtData5 = dtData2.Select(sqlStr)
-                        If dtData5.GetUpperBound(0) >= 0 Then
-                            For intRef3 = 0 To dtData5.GetUpperBound(0)
-                                If intRef3 = 0 Then
-                                    CurrentDayCCMoney = dtData5(intRef3).Item("TotalPayment")
+                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
+                        DayRows = dtData.Select(sqlStr)
+                        If DayRows.GetUpperBound(0) >= 0 Then
+                            For intReturnRow = 0 To DayRows.GetUpperBound(0)
+                                If intReturnRow = 0 Then
+                                    CurrentDayCCMoney = DayRows(intReturnRow).Item("TotalPayment")
                                 Else
-                                    CurrentDayCCMoney = CurrentDayCCMoney + dtData5(intRef3).Item("TotalPayment")
+                                    CurrentDayCCMoney = CurrentDayCCMoney + DayRows(intReturnRow).Item("TotalPayment")
                                 End If
-                                TotalCCMoney = TotalCCMoney + dtData5(intRef3).Item("TotalPayment")
+                                TotalCCMoney = TotalCCMoney + DayRows(intReturnRow).Item("TotalPayment")
                             Next
                         Else
                             CurrentDayCCMoney = 0
@@ -473,12 +473,12 @@ Public Class stReports
                         CCMoney = CCMoney & ",'" & Format(TotalCCMoney, "##,##0.00;(##,##0.00)") & "'"
                     Next
 
-                    If (intLoop1 > 0) Then
+                    If (intPayType > 0) Then
                         ValueReturn = ValueReturn & ","
                         ValueReturnCCP = ValueReturnCCP & ","
                     End If
-                    ValueReturn += "('" + dtData4.Rows(intLoop1).Item("DisplayName") + "'" + ValueCCMoney + "," + dtData1.Rows(intRef1).Item("GroupID").ToString() + ",'" + Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") + "','" + dtData1.Rows(intRef1).Item("ZoneID").ToString() + "','" + Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") + "','CP',0,400)"
-                    ValueReturnCCP += "('" + dtData4.Rows(intLoop1).Item("DisplayName") + "'" + CCMoney + "," + dtData1.Rows(intRef1 + 1).Item("GroupID").ToString() + ",'" + Replace(dtData1.Rows(intRef1 + 1).Item("ReportGroupName"), "'", "''") + "','" + dtData1.Rows(intRef1 + 1).Item("ZoneID").ToString() + "','" + Replace(dtData1.Rows(intRef1 + 1).Item("ZoneName"), "'", "''") + "','CP',0,400)"
+                    ValueReturn += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + ValueCCMoney + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','CP',0,400)"
+                    ValueReturnCCP += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + CCMoney + "," + dtGroups.Rows(intGroup + 1).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup + 1).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup + 1).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup + 1).Item("ZoneName"), "'", "''") + "','CP',0,400)"
                 Next
 
                 If ValueReturn <> "" Then
@@ -494,24 +494,24 @@ Public Class stReports
 
             End If
 
-            If (dtData1.Rows(intRef1).Item("GroupID") = 1 Or dtData1.Rows(intRef1).Item("GroupID") = 3 Or dtData1.Rows(intRef1).Item("GroupID") = 5) Then
-                strScript = "select a.TotalPayment,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummaryCCMoneyDay_" & StaffID.ToString() & " a where a.ZoneID IN (" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & ") order by a.SaleYear,a.SaleMonth,a.SaleDay"
-                dtData2 = objDB.List(strScript, objCnn)
+            If (dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5) Then
+                strScript = "select a.TotalPayment,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummaryCCMoneyDay_" & StaffID.ToString() & " a where a.ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") order by a.SaleYear,a.SaleMonth,a.SaleDay"
+                dtData = objDB.List(strScript, objCnn)
                 ValueCCTP = ""
                 ValueRPCP = ""
                 TotalDayCCMoney = 0
-                If dtData2.Rows.Count > 0 Then
+                If dtData.Rows.Count > 0 Then
                     For intDay = 1 To intNumDayOfMonth
                         sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                        dtData5 = dtData2.Select(sqlStr)
-                        If dtData5.GetUpperBound(0) >= 0 Then
-                            For intRef3 = 0 To dtData5.GetUpperBound(0)
-                                If intRef3 = 0 Then
-                                    DayCCMoney = dtData5(intRef3).Item("TotalPayment")
+                        DayRows = dtData.Select(sqlStr)
+                        If DayRows.GetUpperBound(0) >= 0 Then
+                            For intReturnRow = 0 To DayRows.GetUpperBound(0)
+                                If intReturnRow = 0 Then
+                                    DayCCMoney = DayRows(intReturnRow).Item("TotalPayment")
                                 Else
-                                    DayCCMoney = DayCCMoney + dtData5(intRef3).Item("TotalPayment")
+                                    DayCCMoney = DayCCMoney + DayRows(intReturnRow).Item("TotalPayment")
                                 End If
-                                TotalDayCCMoney = TotalDayCCMoney + dtData5(intRef3).Item("TotalPayment")
+                                TotalDayCCMoney = TotalDayCCMoney + DayRows(intReturnRow).Item("TotalPayment")
                             Next
                         Else
                             DayCCMoney = 0
@@ -523,12 +523,12 @@ Public Class stReports
                         ValueRPCP = ValueRPCP & ",'" & Format(TotalDayCCMoney, "##,##0.00;(##,##0.00)") & "'"
                     Next
 
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETRUN PAY'" & ValueCCTP & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETRUN PAY'" & ValueCCTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             Else
                 If ValueRPCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETURN PAY'" & ValueRPCP & "," & dtData1.Rows(intRef1).Item("GroupID").ToString() & ",'" & Replace(dtData1.Rows(intRef1).Item("ReportGroupName"), "'", "''") & "','" & dtData1.Rows(intRef1).Item("ZoneID").ToString() & "','" & Replace(dtData1.Rows(intRef1).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETURN PAY'" & ValueRPCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
@@ -544,7 +544,7 @@ Public Class stReports
             objDB.sqlExecute("update " & TableName & " set TotalMonth=" & String.Format(DayNumber, intMaxTransactionDay) & " where GroupID IN (2,4,6)", objCnn)
         End If
 
-        dtData2 = objDB.List("select * from " & TableName, objCnn)
+        dtData = objDB.List("select * from " & TableName, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlySummarySale_" & StaffID.ToString(), objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlySummaryPayment_" & StaffID.ToString(), objCnn)
@@ -557,7 +557,7 @@ Public Class stReports
         objDB.sqlExecute("DROP TABLE IF EXISTS " & TableName, objCnn)
 
 
-        Return dtData2
+        Return dtData
     End Function
 
     Public Function CreditMoneyReport(ByVal ViewOption As Integer, ByVal DateFrom As String, ByVal DateTo As String, ByVal ShopID As Integer, ByVal PayTypeID As Integer, ByVal LangID As Integer, ByVal OrderParam As String, ByVal ZoneID As String, ByVal objCnn As OdbcConnection) As DataTable
