@@ -23,15 +23,15 @@ Public Class stReports
         Dim DayPayment, DayCCMoney, CurrentDayPayment, CurrentDayCCMoney, DayVAT, DayServiceCharge, CurrentDayVAT, CurrentDayServiceCharge As Double
         Dim DayMiscalcu, CurrentDayMiscalcu, DayTotalPayment, TotalDayCCMoney As Double
         Dim CurrentDayTransBefore As Double
-        Dim strColumns, TableName, StrHour, StrMinute, StrMonthly As String
-        Dim StartDate, EndDate As Date
-        Dim ChartDate As String
+        Dim strColumns, TableName, strLinkStartDate, strLinkEndDate, StrMonthly As String
+        Dim MonthEndDate, EndDate As Date
+        Dim DateTo As String
         Dim SubGroupValue As String
         Dim ValueTP, ValueCCTP, ValueRCP, ValueRPCP, ValueCCMoney, ValueReturn, ValueReturnCCP As String
         Dim ValueMiscalcu, ValueService, ValueVAT, ValueGrandTotal As String
         Dim ValueMiscalcuOld, ValueServiceOld, ValueVATOld, ValueGrandTotalOld As String
         Dim intMonth, intYear, NextMonth, NextYear As Integer
-        Dim FindDay, SelectColumn, OrderColum, ChartColumn, ChartOrderColumn As String
+        Dim DateFrom, SelectColumn, OrderColum, ChartColumn, ChartOrderColumn As String
         Dim intMaxTransactionDay, intNumDayOfMonth As Integer
         ' a Day_ cell read as the number it shows: no thousands separators, (x) negative, a link cell after its last '>'
         Const DayNumber As String = "REPLACE(REPLACE(REPLACE(SUBSTRING_INDEX(Day_{0},'>',-1),',',''),'(','-'),')','')"
@@ -61,8 +61,8 @@ Public Class stReports
             NextYear = SelYear
         End If
 
-        FindDay = DateTimeUtil.FormatDate(1, intMonth, intYear)
-        ChartDate = DateTimeUtil.FormatDate(1, NextMonth, NextYear)
+        DateFrom = DateTimeUtil.FormatDate(1, intMonth, intYear)
+        DateTo = DateTimeUtil.FormatDate(1, NextMonth, NextYear)
 
 
         If (ShopID > 0) Then
@@ -70,10 +70,10 @@ Public Class stReports
             FilterStr = FilterStr & " AND b.ShopID=" & ShopID.ToString()
         End If
 
-        If ((Not (FindDay = "")) And (Not (ChartDate = ""))) Then
-            strShop = strShop & " AND (a.SaleDate >= " & FindDay & " AND a.SaleDate < " & ChartDate & ")"
+        If ((Not (DateFrom = "")) And (Not (DateTo = ""))) Then
+            strShop = strShop & " AND (a.SaleDate >= " & DateFrom & " AND a.SaleDate < " & DateTo & ")"
 
-            FilterStr = FilterStr & " AND (b.PayDate >= " & FindDay & " AND b.PayDate < " & ChartDate & ")"
+            FilterStr = FilterStr & " AND (b.PayDate >= " & DateFrom & " AND b.PayDate < " & DateTo & ")"
         End If
 
         If (SelMonth = 0) Then
@@ -366,17 +366,17 @@ Public Class stReports
 
                         If (dtPayTypes.Rows(intPayType).Item("PayTypeID") = 5) Then
                             If (SelMonth = 0) Then
-                                StrHour = DateTimeUtil.FormatDate(1, intDay, SelYear)
-                                StartDate = New Date(SelYear, intDay, Date.DaysInMonth(SelYear, intDay), 0, 0, 0)
-                                StartDate = DateAdd("d", 1, StartDate)
-                                StrMinute = DateTimeUtil.FormatDate(Day(StartDate), Month(StartDate), Year(StartDate))
+                                strLinkStartDate = DateTimeUtil.FormatDate(1, intDay, SelYear)
+                                MonthEndDate = New Date(SelYear, intDay, Date.DaysInMonth(SelYear, intDay), 0, 0, 0)
+                                MonthEndDate = DateAdd("d", 1, MonthEndDate)
+                                strLinkEndDate = DateTimeUtil.FormatDate(Day(MonthEndDate), Month(MonthEndDate), Year(MonthEndDate))
                             Else
-                                StrHour = DateTimeUtil.FormatDate(intDay, SelMonth, SelYear)
+                                strLinkStartDate = DateTimeUtil.FormatDate(intDay, SelMonth, SelYear)
                                 EndDate = New Date(SelYear, SelMonth, intDay, 0, 0, 0)
                                 EndDate = DateAdd("d", 1, EndDate)
-                                StrMinute = DateTimeUtil.FormatDate(Day(EndDate), Month(EndDate), Year(EndDate))
+                                strLinkEndDate = DateTimeUtil.FormatDate(Day(EndDate), Month(EndDate), Year(EndDate))
                             End If
-                            StrTransAfter = StrTransAfter & ",'<a class=""linkGrayS"" href=""../Reports/report_creditmoney_zone.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString() & "&ZoneID=" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "&StartDate=" & Replace(StrHour, "'", "''") & "&EndDate=" & Replace(StrMinute, "'", "''") & """ target=""_new"">" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
+                            StrTransAfter = StrTransAfter & ",'<a class=""linkGrayS"" href=""../Reports/report_creditmoney_zone.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString() & "&ZoneID=" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "&StartDate=" & Replace(strLinkStartDate, "'", "''") & "&EndDate=" & Replace(strLinkEndDate, "'", "''") & """ target=""_new"">" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
                         Else
                             StrTransAfter = StrTransAfter & ",'" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
                         End If
