@@ -9,10 +9,10 @@ Public Class stReports
     Dim getInfo As New CCategory
 
     Public Function MonthlySummaryReport(ByRef TableColumnName As DataTable, ByVal ProductNewGroupType As Integer, ByVal ShopID As Integer, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal StaffID As Integer, ByVal objCnn As OdbcConnection) As DataTable
-        Dim ColumnValue, OtherColumnValue, strColumnNameDef As String
+        Dim ColumnValue, DayColumns, strColumnNameDef As String
         Dim TotalAmount, SubTotalAmount As Double
         Dim intDay, intGroup, intNewGroup, intReturnRow, intPayType, intPaymentRow As Integer
-        Dim sqlStr, strShop As String
+        Dim DayFilter, SaleFilterStr As String
         Dim strScript As String = ""
         Dim dtGroups, dtData, dtNewGroups, dtPayTypes As DataTable
         Dim DayRows() As DataRow
@@ -31,12 +31,12 @@ Public Class stReports
         Dim ValueMiscalcu, ValueService, ValueVAT, ValueGrandTotal As String
         Dim ValueMiscalcuOld, ValueServiceOld, ValueVATOld, ValueGrandTotalOld As String
         Dim intMonth, intYear, NextMonth, NextYear As Integer
-        Dim DateFrom, SelectColumn, OrderColum, ChartColumn, ChartOrderColumn As String
+        Dim DateFrom, SelectColumn, GroupColumn, CMSelectColumn, CMGroupColumn As String
         Dim intMaxTransactionDay, intNumDayOfMonth As Integer
         ' a Day_ cell read as the number it shows: no thousands separators, (x) negative, a link cell after its last '>'
         Const DayNumber As String = "REPLACE(REPLACE(REPLACE(SUBSTRING_INDEX(Day_{0},'>',-1),',',''),'(','-'),')','')"
 
-        strShop = ""
+        SaleFilterStr = ""
 
         If SelMonth = 0 Then
             intNumDayOfMonth = 12
@@ -66,39 +66,39 @@ Public Class stReports
 
 
         If (ShopID > 0) Then
-            strShop = strShop & " AND a.ShopID=" & ShopID.ToString()
+            SaleFilterStr = SaleFilterStr & " AND a.ShopID=" & ShopID.ToString()
             FilterStr = FilterStr & " AND b.ShopID=" & ShopID.ToString()
         End If
 
         If ((Not (DateFrom = "")) And (Not (DateTo = ""))) Then
-            strShop = strShop & " AND (a.SaleDate >= " & DateFrom & " AND a.SaleDate < " & DateTo & ")"
+            SaleFilterStr = SaleFilterStr & " AND (a.SaleDate >= " & DateFrom & " AND a.SaleDate < " & DateTo & ")"
 
             FilterStr = FilterStr & " AND (b.PayDate >= " & DateFrom & " AND b.PayDate < " & DateTo & ")"
         End If
 
         If (SelMonth = 0) Then
             SelectColumn = "MONTH(a.SaleDate) As SaleDay,0 As SaleMonth,YEAR(a.SaleDate)"
-            OrderColum = "MONTH(a.SaleDate),YEAR(a.SaleDate)"
-            ChartColumn = "MONTH(b.PayDate),0,YEAR(b.PayDate)"
-            ChartOrderColumn = "MONTH(b.PayDate),YEAR(b.PayDate)"
+            GroupColumn = "MONTH(a.SaleDate),YEAR(a.SaleDate)"
+            CMSelectColumn = "MONTH(b.PayDate),0,YEAR(b.PayDate)"
+            CMGroupColumn = "MONTH(b.PayDate),YEAR(b.PayDate)"
         Else
             SelectColumn = "DAYOFMONTH(a.SaleDate),MONTH(a.SaleDate),YEAR(a.SaleDate)"
-            OrderColum = "DAYOFMONTH(a.SaleDate),MONTH(a.SaleDate),YEAR(a.SaleDate)"
-            ChartColumn = "DAYOFMONTH(b.PayDate),MONTH(b.PayDate),YEAR(b.PayDate)"
-            ChartOrderColumn = "DAYOFMONTH(b.PayDate),MONTH(b.PayDate),YEAR(b.PayDate)"
+            GroupColumn = "DAYOFMONTH(a.SaleDate),MONTH(a.SaleDate),YEAR(a.SaleDate)"
+            CMSelectColumn = "DAYOFMONTH(b.PayDate),MONTH(b.PayDate),YEAR(b.PayDate)"
+            CMGroupColumn = "DAYOFMONTH(b.PayDate),MONTH(b.PayDate),YEAR(b.PayDate)"
         End If
 
         strScript = "select sum(c.saleprice) As TotalSale,IF(e.ProductNewGroupCode is NULL,'0',e.ProductNewGroupCode) As ProductNewGroupCode,IF(e.ProductNewGroupName is NULL,'Other',e.ProductNewGroupName) As ProductNewGroupName,IF(e.ProductNewGroupOrdering is NULL,9999,e.ProductNewGroupOrdering) As ProductNewGroupOrdering,tz.ZoneID,tz.ZoneName,"
-        strScript = strScript & SelectColumn & " from ordertransaction a left outer join orderdetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid left outer join orderdiscountdetail c ON b.orderdetailid=c.orderdetailid and b.transactionid=c.transactionid and b.computerid=c.computerid left outer join products p ON b.ProductID=p.ProductID left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID left outer join productnewgroupmapping d ON pg.ProductGroupCode=d.ProductGroupCode left outer join ProductNewGroup e ON d.ProductNewGroupID=e.ProductNewGroupID left outer join tableno t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID where a.TransactionStatusID=2 AND b.ProductSetType NOT IN (-1,-3) AND a.DocType=8 AND a.ReceiptID>0 AND e.ProductNewGroupType=" & ProductNewGroupType.ToString() & strShop & " group by e.ProductNewGroupCode,e.ProductNewGroupName,tz.ZoneID,tz.ZoneName,"
-        strScript = strScript & OrderColum
+        strScript = strScript & SelectColumn & " from ordertransaction a left outer join orderdetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid left outer join orderdiscountdetail c ON b.orderdetailid=c.orderdetailid and b.transactionid=c.transactionid and b.computerid=c.computerid left outer join products p ON b.ProductID=p.ProductID left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID left outer join productnewgroupmapping d ON pg.ProductGroupCode=d.ProductGroupCode left outer join ProductNewGroup e ON d.ProductNewGroupID=e.ProductNewGroupID left outer join tableno t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID where a.TransactionStatusID=2 AND b.ProductSetType NOT IN (-1,-3) AND a.DocType=8 AND a.ReceiptID>0 AND e.ProductNewGroupType=" & ProductNewGroupType.ToString() & SaleFilterStr & " group by e.ProductNewGroupCode,e.ProductNewGroupName,tz.ZoneID,tz.ZoneName,"
+        strScript = strScript & GroupColumn
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlySummarySale_" & StaffID.ToString(), objCnn)
         objDB.sqlExecute("create table  DummyMonthlySummarySale_" & StaffID.ToString() & " (TotalSale decimal(18,4), ProductNewGroupCode varchar(50), ProductNewGroupName varchar(200), ProductNewGroupOrdering int ,ZoneID int, ZoneName varchar(200), SaleDay int, SaleMonth int, SaleYear int)", objCnn)
         objDB.sqlExecute("insert into  DummyMonthlySummarySale_" & StaffID.ToString() & " " & strScript, objCnn)
 
         strScript = "select SUM(py.Amount) As PaidAmount,"
-        strScript = strScript & SelectColumn & ",tz.ZoneID,py.PayTypeID,pt.PayType As PayTypeName,py.CreditCardType,cct.CreditCardType As CreditCardTypeName from ordertransaction a left outer join paydetail py on a.TransactionID=py.TransactionID AND a.ComputerID=py.ComputerID left outer join PayType pt ON py.PayTypeID=pt.TypeID left outer join CreditCardType cct ON py.CreditCardType=cct.CCTypeID left outer join tableno t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID where a.TransactionStatusID=2 AND a.DocType=8 AND a.ReceiptID>0 " & strShop & " group by "
-        strScript = strScript & OrderColum
+        strScript = strScript & SelectColumn & ",tz.ZoneID,py.PayTypeID,pt.PayType As PayTypeName,py.CreditCardType,cct.CreditCardType As CreditCardTypeName from ordertransaction a left outer join paydetail py on a.TransactionID=py.TransactionID AND a.ComputerID=py.ComputerID left outer join PayType pt ON py.PayTypeID=pt.TypeID left outer join CreditCardType cct ON py.CreditCardType=cct.CCTypeID left outer join tableno t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID where a.TransactionStatusID=2 AND a.DocType=8 AND a.ReceiptID>0 " & SaleFilterStr & " group by "
+        strScript = strScript & GroupColumn
         strScript = strScript & ",tz.ZoneID,py.PayTypeID,pt.PayType,py.CreditCardType,cct.CreditCardType"
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlySummaryPayment_" & StaffID.ToString(), objCnn)
@@ -107,7 +107,7 @@ Public Class stReports
 
 
         strScript = "select SUM(PayAmount) As PaidAmount,"
-        strScript = strScript & ChartColumn & ",tz.ZoneID,b.PayTypeID,pt.PayType As PayTypeName,IF(cct.CCTypeID is NULL,0,cct.CCTypeID) As CCTypeID,cct.CreditCardType As CreditCardTypeName from paybycreditmoney b left outer join ordertransaction a ON b.TransactionID=a.TransactionID AND b.ComputerID=a.ComputerID left outer join PayType pt ON b.PayTypeID=pt.TypeID left outer join CreditCardType cct ON b.CreditCardType=cct.CCTypeID left outer join tableno t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID where b.CreditMoneyStatusID=2 AND b.ReceiptID>0 " & FilterStr & " group by " & ChartOrderColumn
+        strScript = strScript & CMSelectColumn & ",tz.ZoneID,b.PayTypeID,pt.PayType As PayTypeName,IF(cct.CCTypeID is NULL,0,cct.CCTypeID) As CCTypeID,cct.CreditCardType As CreditCardTypeName from paybycreditmoney b left outer join ordertransaction a ON b.TransactionID=a.TransactionID AND b.ComputerID=a.ComputerID left outer join PayType pt ON b.PayTypeID=pt.TypeID left outer join CreditCardType cct ON b.CreditCardType=cct.CCTypeID left outer join tableno t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID where b.CreditMoneyStatusID=2 AND b.ReceiptID>0 " & FilterStr & " group by " & CMGroupColumn
         strScript = strScript & ",tz.ZoneID,b.PayTypeID,pt.PayType,cct.CCTypeID,cct.CreditCardType"
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlySummaryCCMoney_" & StaffID.ToString(), objCnn)
@@ -116,8 +116,8 @@ Public Class stReports
 
         ' vat column
         strScript = "select SUM(ServiceCharge) As ServiceCharge,SUM(a.TransactionVAT) As TotalVAT,SUM(a.TransactionExcludeVAT),SUM(a.ServiceChargeVAT),"
-        strScript = strScript & SelectColumn & ",tz.ZoneID from ordertransaction a left outer join TableNo t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID  where a.TransactionStatusID=2 AND a.DocType=8 AND a.ReceiptID>0 " & strShop & " group by "
-        strScript = strScript & OrderColum & ",tz.ZoneID"
+        strScript = strScript & SelectColumn & ",tz.ZoneID from ordertransaction a left outer join TableNo t ON a.TableID=t.TableID left outer join TableZone tz ON t.ZoneID=tz.ZoneID  where a.TransactionStatusID=2 AND a.DocType=8 AND a.ReceiptID>0 " & SaleFilterStr & " group by "
+        strScript = strScript & GroupColumn & ",tz.ZoneID"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlySummarySCVAT_" & StaffID.ToString(), objCnn)
         objDB.sqlExecute("create table  DummyMonthlySummarySCVAT_" & StaffID.ToString() & " (ServiceCharge decimal(18,4), TotalVAT decimal(18,4),TransactionExcludeVAT decimal(18,4),ServiceChargeVAT decimal(18,4), SaleDay int, SaleMonth int, SaleYear int, ZoneID int)", objCnn)
         objDB.sqlExecute("insert into  DummyMonthlySummarySCVAT_" & StaffID.ToString() & " " & strScript, objCnn)
@@ -172,10 +172,10 @@ Public Class stReports
             End If
             If intDay = 1 Then
                 StrMonthly = String.Format(DayNumber, intDay)
-                OtherColumnValue = "Day_" & intDay.ToString()
+                DayColumns = "Day_" & intDay.ToString()
             Else
                 StrMonthly = StrMonthly & "+" & String.Format(DayNumber, intDay)
-                OtherColumnValue = OtherColumnValue & ",Day_" & intDay.ToString()
+                DayColumns = DayColumns & ",Day_" & intDay.ToString()
             End If
         Next
 
@@ -191,7 +191,7 @@ Public Class stReports
         objDB.sqlExecute("DROP TABLE IF EXISTS " & TableName & "_Def", objCnn)
         objDB.sqlExecute(strColumnNameDef, objCnn)
 
-        strScript = "INSERT INTO " & TableName & "_Def (ID,ColumnName," & OtherColumnValue & ",TotalMonth,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('Ordering'" & ColumnValue & ",'GroupID','GroupName','ZoneID','ZoneName','DataGroup','PropertyID','SubGroupID'" & ")"
+        strScript = "INSERT INTO " & TableName & "_Def (ID,ColumnName," & DayColumns & ",TotalMonth,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('Ordering'" & ColumnValue & ",'GroupID','GroupName','ZoneID','ZoneName','DataGroup','PropertyID','SubGroupID'" & ")"
         objDB.sqlExecute(strScript, objCnn)
         TableColumnName = objDB.List("select * from " & TableName & "_Def", objCnn)
 
@@ -209,8 +209,8 @@ Public Class stReports
                     SubGroupValue = ""
                     NewGroupValue(intNewGroup) = ""
                     For intDay = 1 To intNumDayOfMonth
-                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                        DayRows = dtData.Select(sqlStr)
+                        DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
+                        DayRows = dtData.Select(DayFilter)
                         If DayRows.GetUpperBound(0) >= 0 Then
                             SubTotalAmount = DayRows(0).Item("TotalSale")
                             TotalAmount = TotalAmount + DayRows(0).Item("TotalSale")
@@ -223,10 +223,10 @@ Public Class stReports
                         SubGroupValue = SubGroupValue & ",'" & Format(SubTotalAmount, "##,##0.00;(##,##0.00)") & "'"
                         NewGroupValue(intNewGroup) = NewGroupValue(intNewGroup) & ",'" & Format(TotalAmount, "##,##0.00;(##,##0.00)") & "'"
                     Next
-                    strScript = "INSERT INTO " + TableName + " (ColumnName," + OtherColumnValue + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + SubGroupValue + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
+                    strScript = "INSERT INTO " + TableName + " (ColumnName," + DayColumns + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + SubGroupValue + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
                     objDB.sqlExecute(strScript, objCnn)
                 Else
-                    strScript = "INSERT INTO " + TableName + " (ColumnName," + OtherColumnValue + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + NewGroupValue(intNewGroup) + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
+                    strScript = "INSERT INTO " + TableName + " (ColumnName," + DayColumns + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + NewGroupValue(intNewGroup) + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
 
@@ -249,8 +249,8 @@ Public Class stReports
                 CurrentDayPayment = 0
                 ValueGrandTotalOld = ""
                 For intDay = 1 To intNumDayOfMonth
-                    sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                    DayRows = dtData.Select(sqlStr)
+                    DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
+                    DayRows = dtData.Select(DayFilter)
                     If DayRows.GetUpperBound(0) >= 0 Then
                         DayMiscalcu = DayRows(0).Item("DiffAmount")
                         CurrentDayMiscalcu = CurrentDayMiscalcu + DayRows(0).Item("DiffAmount")
@@ -289,42 +289,42 @@ Public Class stReports
 
                 Next
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
                 strScript = strScript & ValueMiscalcu & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('SERV. CH'"
                 strScript = strScript & ValueService & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','S',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('VAT'"
                 strScript = strScript & ValueVAT & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','V',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('G. Total'"
                 strScript = strScript & ValueGrandTotal & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','G',2,200)"
                 objDB.sqlExecute(strScript, objCnn)
             Else
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
                 strScript = strScript & ValueMiscalcuOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('SERV. CH'"
                 strScript = strScript & ValueServiceOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','S',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('VAT'"
                 strScript = strScript & ValueVATOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','V',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
-                strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue
+                strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('G. Total'"
                 strScript = strScript & ValueGrandTotalOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','G',2,200)"
                 objDB.sqlExecute(strScript, objCnn)
@@ -345,9 +345,9 @@ Public Class stReports
                     SaleMonth = ""
 
                     For intDay = 1 To intNumDayOfMonth
-                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
+                        DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
 
-                        DayRows = dtData.Select(sqlStr)
+                        DayRows = dtData.Select(DayFilter)
                         If DayRows.GetUpperBound(0) >= 0 Then
                             For intPaymentRow = 0 To DayRows.GetUpperBound(0)
                                 If intPaymentRow = 0 Then
@@ -392,13 +392,13 @@ Public Class stReports
                 Next
 
                 If StrTransBefore <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & StrTransBefore
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & StrTransBefore
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             Else
 
                 If Payment <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & Payment
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & Payment
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
@@ -411,8 +411,8 @@ Public Class stReports
                 TotalPayment = 0
                 If dtData.Rows.Count > 0 Then
                     For intDay = 1 To intNumDayOfMonth
-                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                        DayRows = dtData.Select(sqlStr)
+                        DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
+                        DayRows = dtData.Select(DayFilter)
                         If DayRows.GetUpperBound(0) >= 0 Then
                             DayTotalPayment = DayRows(0).Item("TotalPayment")
                             TotalPayment = TotalPayment + DayRows(0).Item("TotalPayment")
@@ -425,13 +425,13 @@ Public Class stReports
                         ValueTP = ValueTP & ",'" & Format(DayTotalPayment, "##,##0.00;(##,##0.00)") & "'"
                         ValueRCP = ValueRCP & ",'" & Format(TotalPayment, "##,##0.00;(##,##0.00)") & "'"
                     Next
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
                     objDB.sqlExecute(strScript, objCnn)
 
                 End If
             Else
                 If ValueRCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueRCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueRCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
@@ -452,8 +452,8 @@ Public Class stReports
                     CCMoney = ""
 
                     For intDay = 1 To intNumDayOfMonth
-                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
-                        DayRows = dtData.Select(sqlStr)
+                        DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
+                        DayRows = dtData.Select(DayFilter)
                         If DayRows.GetUpperBound(0) >= 0 Then
                             For intReturnRow = 0 To DayRows.GetUpperBound(0)
                                 If intReturnRow = 0 Then
@@ -482,13 +482,13 @@ Public Class stReports
                 Next
 
                 If ValueReturn <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & ValueReturn
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & ValueReturn
                     objDB.sqlExecute(strScript, objCnn)
                 End If
 
             Else
                 If ValueReturnCCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & ValueReturnCCP
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & ValueReturnCCP
                     objDB.sqlExecute(strScript, objCnn)
                 End If
 
@@ -502,8 +502,8 @@ Public Class stReports
                 TotalDayCCMoney = 0
                 If dtData.Rows.Count > 0 Then
                     For intDay = 1 To intNumDayOfMonth
-                        sqlStr = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
-                        DayRows = dtData.Select(sqlStr)
+                        DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
+                        DayRows = dtData.Select(DayFilter)
                         If DayRows.GetUpperBound(0) >= 0 Then
                             For intReturnRow = 0 To DayRows.GetUpperBound(0)
                                 If intReturnRow = 0 Then
@@ -523,12 +523,12 @@ Public Class stReports
                         ValueRPCP = ValueRPCP & ",'" & Format(TotalDayCCMoney, "##,##0.00;(##,##0.00)") & "'"
                     Next
 
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETRUN PAY'" & ValueCCTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETRUN PAY'" & ValueCCTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             Else
                 If ValueRPCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & OtherColumnValue & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETURN PAY'" & ValueRPCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETURN PAY'" & ValueRPCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
