@@ -18,11 +18,11 @@ Public Class stReports
         Dim DayRows() As DataRow
         Dim dtMaxDay As DataTable
         Dim arrMonth() As String
-        Dim SaleMonth, Payment, CCMoney, StrTransBefore, StrTransAfter, FilterStr As String
-        Dim TotalPayment, TotalCCMoney, TotalTransBefore As Double
+        Dim ValuePaymentToDate, PaymentRowsToDate, CCMoney, PaymentRows, ValuePayment, FilterStr As String
+        Dim TotalPayment, TotalCCMoney, TotalPayTypeAmount As Double
         Dim DayPayment, DayCCMoney, CurrentDayPayment, CurrentDayCCMoney, DayVAT, DayServiceCharge, CurrentDayVAT, CurrentDayServiceCharge As Double
         Dim DayMiscalcu, CurrentDayMiscalcu, DayTotalPayment, TotalDayCCMoney As Double
-        Dim CurrentDayTransBefore As Double
+        Dim DayPayTypeAmount As Double
         Dim strColumns, TableName, strLinkStartDate, strLinkEndDate, StrMonthly As String
         Dim MonthEndDate, EndDate As Date
         Dim DateTo As String
@@ -333,16 +333,16 @@ Public Class stReports
             strScript = "INSERT INTO " & TableName & " (ColumnName,GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID) values ('DETAIL'," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','',3)"
             objDB.sqlExecute(strScript, objCnn)
 
-            StrTransBefore = ""
+            PaymentRows = ""
             If dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5 Then
                 dtPayTypes = objDB.List("select count(*),PayTypeID,CCTypeID,PayTypeName,CCTypeName,IF(CCTypeName is NULL,PayTypeName,CCTypeName) As DisplayName from DummyMonthlySummaryPayment_" & StaffID.ToString() & " group by PayTypeID,CCTypeID,PayTypeName,CCTypeName order by PayTypeID,CCTypeID", objCnn)
                 dtData = objDB.List("select * from DummyMonthlySummaryPayment_" & StaffID.ToString(), objCnn)
-                Payment = ""
+                PaymentRowsToDate = ""
 
                 For intPayType = 0 To dtPayTypes.Rows().Count() - 1
-                    StrTransAfter = ""
-                    TotalTransBefore = 0
-                    SaleMonth = ""
+                    ValuePayment = ""
+                    TotalPayTypeAmount = 0
+                    ValuePaymentToDate = ""
 
                     For intDay = 1 To intNumDayOfMonth
                         DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
@@ -351,16 +351,16 @@ Public Class stReports
                         If DayRows.GetUpperBound(0) >= 0 Then
                             For intPaymentRow = 0 To DayRows.GetUpperBound(0)
                                 If intPaymentRow = 0 Then
-                                    CurrentDayTransBefore = DayRows(intPaymentRow).Item("TotalPayment")
+                                    DayPayTypeAmount = DayRows(intPaymentRow).Item("TotalPayment")
                                 Else
-                                    CurrentDayTransBefore = CurrentDayTransBefore + DayRows(intPaymentRow).Item("TotalPayment")
+                                    DayPayTypeAmount = DayPayTypeAmount + DayRows(intPaymentRow).Item("TotalPayment")
                                 End If
-                                TotalTransBefore = TotalTransBefore + DayRows(intPaymentRow).Item("TotalPayment")
+                                TotalPayTypeAmount = TotalPayTypeAmount + DayRows(intPaymentRow).Item("TotalPayment")
                             Next
                         Else
-                            CurrentDayTransBefore = 0
+                            DayPayTypeAmount = 0
                             If intDay > intMaxTransactionDay Then
-                                TotalTransBefore = 0
+                                TotalPayTypeAmount = 0
                             End If
                         End If
 
@@ -376,29 +376,29 @@ Public Class stReports
                                 EndDate = DateAdd("d", 1, EndDate)
                                 strLinkEndDate = DateTimeUtil.FormatDate(Day(EndDate), Month(EndDate), Year(EndDate))
                             End If
-                            StrTransAfter = StrTransAfter & ",'<a class=""linkGrayS"" href=""../Reports/report_creditmoney_zone.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString() & "&ZoneID=" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "&StartDate=" & Replace(strLinkStartDate, "'", "''") & "&EndDate=" & Replace(strLinkEndDate, "'", "''") & """ target=""_new"">" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
+                            ValuePayment = ValuePayment & ",'<a class=""linkGrayS"" href=""../Reports/report_creditmoney_zone.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString() & "&ZoneID=" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "&StartDate=" & Replace(strLinkStartDate, "'", "''") & "&EndDate=" & Replace(strLinkEndDate, "'", "''") & """ target=""_new"">" & Format(DayPayTypeAmount, "##,##0.00;(##,##0.00)") & "'"
                         Else
-                            StrTransAfter = StrTransAfter & ",'" & Format(CurrentDayTransBefore, "##,##0.00;(##,##0.00)") & "'"
+                            ValuePayment = ValuePayment & ",'" & Format(DayPayTypeAmount, "##,##0.00;(##,##0.00)") & "'"
                         End If
-                        SaleMonth = SaleMonth & ",'" & Format(TotalTransBefore, "##,##0.00;(##,##0.00)") & "'"
+                        ValuePaymentToDate = ValuePaymentToDate & ",'" & Format(TotalPayTypeAmount, "##,##0.00;(##,##0.00)") & "'"
                     Next
 
                     If (intPayType > 0) Then
-                        StrTransBefore = StrTransBefore & ","
-                        Payment = Payment & ","
+                        PaymentRows = PaymentRows & ","
+                        PaymentRowsToDate = PaymentRowsToDate & ","
                     End If
-                    StrTransBefore += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + StrTransAfter + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','P',0,300)"
-                    Payment += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + SaleMonth + "," + dtGroups.Rows(intGroup + 1).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup + 1).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup + 1).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup + 1).Item("ZoneName"), "'", "''") + "','P',0,300)"
+                    PaymentRows += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + ValuePayment + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','P',0,300)"
+                    PaymentRowsToDate += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + ValuePaymentToDate + "," + dtGroups.Rows(intGroup + 1).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup + 1).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup + 1).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup + 1).Item("ZoneName"), "'", "''") + "','P',0,300)"
                 Next
 
-                If StrTransBefore <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & StrTransBefore
+                If PaymentRows <> "" Then
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & PaymentRows
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             Else
 
-                If Payment <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & Payment
+                If PaymentRowsToDate <> "" Then
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & PaymentRowsToDate
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
