@@ -18,7 +18,7 @@ Public Class stReports
         Dim DayRows() As DataRow
         Dim dtMaxDay As DataTable
         Dim arrMonth() As String
-        Dim ValuePaymentToDate, PaymentRowsToDate, CCMoney, PaymentRows, ValuePayment, FilterStr As String
+        Dim ValuePaymentToDate, PaymentRowsToDate, ValueCCMoneyToDate, PaymentRows, ValuePayment, FilterStr As String
         Dim TotalPayment, TotalCCMoney, TotalPayTypeAmount As Double
         Dim DayPayment, DayCCMoney, CurrentDayPayment, CurrentDayCCMoney, DayVAT, DayServiceCharge, CurrentDayVAT, CurrentDayServiceCharge As Double
         Dim DayMiscalcu, CurrentDayMiscalcu, DayTotalPayment, TotalDayCCMoney As Double
@@ -27,9 +27,9 @@ Public Class stReports
         Dim MonthEndDate, EndDate As Date
         Dim DateTo As String
         Dim SubGroupValue As String
-        Dim ValueTP, ValueCCTP, ValueRCP, ValueRPCP, ValueCCMoney, ValueReturn, ValueReturnCCP As String
+        Dim ValueTotalPay, ValueTotalReturnPay, ValueTotalPayToDate, ValueTotalReturnPayToDate, ValueCCMoney, ValueReturn, ValueReturnToDate As String
         Dim ValueMiscalcu, ValueService, ValueVAT, ValueGrandTotal As String
-        Dim ValueMiscalcuOld, ValueServiceOld, ValueVATOld, ValueGrandTotalOld As String
+        Dim ValueMiscalcuToDate, ValueServiceToDate, ValueVATToDate, ValueGrandTotalToDate As String
         Dim intMonth, intYear, NextMonth, NextYear As Integer
         Dim DateFrom, SelectColumn, GroupColumn, CMSelectColumn, CMGroupColumn As String
         Dim intMaxTransactionDay, intNumDayOfMonth As Integer
@@ -241,13 +241,13 @@ Public Class stReports
                 ValueVAT = ""
                 ValueGrandTotal = ""
                 CurrentDayMiscalcu = 0
-                ValueMiscalcuOld = ""
+                ValueMiscalcuToDate = ""
                 CurrentDayServiceCharge = 0
-                ValueServiceOld = ""
+                ValueServiceToDate = ""
                 CurrentDayVAT = 0
-                ValueVATOld = ""
+                ValueVATToDate = ""
                 CurrentDayPayment = 0
-                ValueGrandTotalOld = ""
+                ValueGrandTotalToDate = ""
                 For intDay = 1 To intNumDayOfMonth
                     DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
                     DayRows = dtData.Select(DayFilter)
@@ -276,16 +276,16 @@ Public Class stReports
                         End If
                     End If
                     ValueMiscalcu = ValueMiscalcu & ",'" & Format(DayMiscalcu, "##,##0.00;(##,##0.00)") & "'"
-                    ValueMiscalcuOld = ValueMiscalcuOld & ",'" & Format(CurrentDayMiscalcu, "##,##0.00;(##,##0.00)") & "'"
+                    ValueMiscalcuToDate = ValueMiscalcuToDate & ",'" & Format(CurrentDayMiscalcu, "##,##0.00;(##,##0.00)") & "'"
 
                     ValueService = ValueService & ",'" & Format(DayServiceCharge, "##,##0.00;(##,##0.00)") & "'"
-                    ValueServiceOld = ValueServiceOld & ",'" & Format(CurrentDayServiceCharge, "##,##0.00;(##,##0.00)") & "'"
+                    ValueServiceToDate = ValueServiceToDate & ",'" & Format(CurrentDayServiceCharge, "##,##0.00;(##,##0.00)") & "'"
 
                     ValueVAT = ValueVAT & ",'" & Format(DayVAT, "##,##0.00;(##,##0.00)") & "'"
-                    ValueVATOld = ValueVATOld & ",'" & Format(CurrentDayVAT, "##,##0.00;(##,##0.00)") & "'"
+                    ValueVATToDate = ValueVATToDate & ",'" & Format(CurrentDayVAT, "##,##0.00;(##,##0.00)") & "'"
 
                     ValueGrandTotal = ValueGrandTotal & ",'" & Format(DayPayment, "##,##0.00;(##,##0.00)") & "'"
-                    ValueGrandTotalOld = ValueGrandTotalOld & ",'" & Format(CurrentDayPayment, "##,##0.00;(##,##0.00)") & "'"
+                    ValueGrandTotalToDate = ValueGrandTotalToDate & ",'" & Format(CurrentDayPayment, "##,##0.00;(##,##0.00)") & "'"
 
                 Next
 
@@ -311,22 +311,22 @@ Public Class stReports
             Else
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('MISCALCU'"
-                strScript = strScript & ValueMiscalcuOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','M',0,100)"
+                strScript = strScript & ValueMiscalcuToDate & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','M',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('SERV. CH'"
-                strScript = strScript & ValueServiceOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','S',0,100)"
+                strScript = strScript & ValueServiceToDate & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','S',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('VAT'"
-                strScript = strScript & ValueVATOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','V',0,100)"
+                strScript = strScript & ValueVATToDate & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','V',0,100)"
                 objDB.sqlExecute(strScript, objCnn)
 
                 strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns
                 strScript = strScript & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('G. Total'"
-                strScript = strScript & ValueGrandTotalOld & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','G',2,200)"
+                strScript = strScript & ValueGrandTotalToDate & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','G',2,200)"
                 objDB.sqlExecute(strScript, objCnn)
             End If
 
@@ -406,8 +406,8 @@ Public Class stReports
             If (dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5) Then
                 strScript = "select SUM(a.TotalPayment) As TotalPayment,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummaryPaymentDay_" & StaffID.ToString() & " a where a.ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") group by a.SaleDay,a.SaleMonth,a.SaleYear order by a.SaleYear,a.SaleMonth,a.SaleDay"
                 dtData = objDB.List(strScript, objCnn)
-                ValueTP = ""
-                ValueRCP = ""
+                ValueTotalPay = ""
+                ValueTotalPayToDate = ""
                 TotalPayment = 0
                 If dtData.Rows.Count > 0 Then
                     For intDay = 1 To intNumDayOfMonth
@@ -422,16 +422,16 @@ Public Class stReports
                                 TotalPayment = 0
                             End If
                         End If
-                        ValueTP = ValueTP & ",'" & Format(DayTotalPayment, "##,##0.00;(##,##0.00)") & "'"
-                        ValueRCP = ValueRCP & ",'" & Format(TotalPayment, "##,##0.00;(##,##0.00)") & "'"
+                        ValueTotalPay = ValueTotalPay & ",'" & Format(DayTotalPayment, "##,##0.00;(##,##0.00)") & "'"
+                        ValueTotalPayToDate = ValueTotalPayToDate & ",'" & Format(TotalPayment, "##,##0.00;(##,##0.00)") & "'"
                     Next
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueTotalPay & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
                     objDB.sqlExecute(strScript, objCnn)
 
                 End If
             Else
-                If ValueRCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueRCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
+                If ValueTotalPayToDate <> "" Then
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. PAY'" & ValueTotalPayToDate & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','PS',2,300)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
@@ -445,11 +445,11 @@ Public Class stReports
             If dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5 Then
                 dtPayTypes = objDB.List("select count(*),PayTypeID,IF(CCTypeID is NULL,0,CCTypeID) As CCTypeID,PayTypeName,CCTypeName,IF(CCTypeName is NULL,PayTypeName,CCTypeName) As DisplayName from DummyMonthlySummaryCCMoney_" & StaffID.ToString() & " group by PayTypeID,CCTypeID,PayTypeName,CCTypeName order by PayTypeID,CCTypeID", objCnn)
                 dtData = objDB.List("select * from DummyMonthlySummaryCCMoney_" & StaffID.ToString(), objCnn)
-                ValueReturnCCP = ""
+                ValueReturnToDate = ""
                 For intPayType = 0 To dtPayTypes.Rows().Count() - 1
                     ValueCCMoney = ""
                     TotalCCMoney = 0
-                    CCMoney = ""
+                    ValueCCMoneyToDate = ""
 
                     For intDay = 1 To intNumDayOfMonth
                         DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString() & " AND ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") AND PayTypeID=" & dtPayTypes.Rows(intPayType).Item("PayTypeID").ToString() & " AND CCTypeID=" & dtPayTypes.Rows(intPayType).Item("CCTypeID").ToString()
@@ -470,15 +470,15 @@ Public Class stReports
                             End If
                         End If
                         ValueCCMoney = ValueCCMoney & ",'" & Format(CurrentDayCCMoney, "##,##0.00;(##,##0.00)") & "'"
-                        CCMoney = CCMoney & ",'" & Format(TotalCCMoney, "##,##0.00;(##,##0.00)") & "'"
+                        ValueCCMoneyToDate = ValueCCMoneyToDate & ",'" & Format(TotalCCMoney, "##,##0.00;(##,##0.00)") & "'"
                     Next
 
                     If (intPayType > 0) Then
                         ValueReturn = ValueReturn & ","
-                        ValueReturnCCP = ValueReturnCCP & ","
+                        ValueReturnToDate = ValueReturnToDate & ","
                     End If
                     ValueReturn += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + ValueCCMoney + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','CP',0,400)"
-                    ValueReturnCCP += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + CCMoney + "," + dtGroups.Rows(intGroup + 1).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup + 1).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup + 1).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup + 1).Item("ZoneName"), "'", "''") + "','CP',0,400)"
+                    ValueReturnToDate += "('" + dtPayTypes.Rows(intPayType).Item("DisplayName") + "'" + ValueCCMoneyToDate + "," + dtGroups.Rows(intGroup + 1).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup + 1).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup + 1).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup + 1).Item("ZoneName"), "'", "''") + "','CP',0,400)"
                 Next
 
                 If ValueReturn <> "" Then
@@ -487,8 +487,8 @@ Public Class stReports
                 End If
 
             Else
-                If ValueReturnCCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & ValueReturnCCP
+                If ValueReturnToDate <> "" Then
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values " & ValueReturnToDate
                     objDB.sqlExecute(strScript, objCnn)
                 End If
 
@@ -497,8 +497,8 @@ Public Class stReports
             If (dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5) Then
                 strScript = "select a.TotalPayment,a.SaleDay,a.SaleMonth,a.SaleYear from DummyMonthlySummaryCCMoneyDay_" & StaffID.ToString() & " a where a.ZoneID IN (" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & ") order by a.SaleYear,a.SaleMonth,a.SaleDay"
                 dtData = objDB.List(strScript, objCnn)
-                ValueCCTP = ""
-                ValueRPCP = ""
+                ValueTotalReturnPay = ""
+                ValueTotalReturnPayToDate = ""
                 TotalDayCCMoney = 0
                 If dtData.Rows.Count > 0 Then
                     For intDay = 1 To intNumDayOfMonth
@@ -519,16 +519,16 @@ Public Class stReports
                                 TotalDayCCMoney = 0
                             End If
                         End If
-                        ValueCCTP = ValueCCTP & ",'" & Format(DayCCMoney, "##,##0.00;(##,##0.00)") & "'"
-                        ValueRPCP = ValueRPCP & ",'" & Format(TotalDayCCMoney, "##,##0.00;(##,##0.00)") & "'"
+                        ValueTotalReturnPay = ValueTotalReturnPay & ",'" & Format(DayCCMoney, "##,##0.00;(##,##0.00)") & "'"
+                        ValueTotalReturnPayToDate = ValueTotalReturnPayToDate & ",'" & Format(TotalDayCCMoney, "##,##0.00;(##,##0.00)") & "'"
                     Next
 
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETRUN PAY'" & ValueCCTP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETRUN PAY'" & ValueTotalReturnPay & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             Else
-                If ValueRPCP <> "" Then
-                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETURN PAY'" & ValueRPCP & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
+                If ValueTotalReturnPayToDate <> "" Then
+                    strScript = "INSERT INTO " & TableName & " (ColumnName," & DayColumns & ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('TOT. RETURN PAY'" & ValueTotalReturnPayToDate & "," & dtGroups.Rows(intGroup).Item("GroupID").ToString() & ",'" & Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") & "','" & dtGroups.Rows(intGroup).Item("ZoneID").ToString() & "','" & Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") & "','CPS',2,500)"
                     objDB.sqlExecute(strScript, objCnn)
                 End If
             End If
