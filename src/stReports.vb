@@ -26,7 +26,7 @@ Public Class stReports
         Dim strColumns, TableName, strLinkStartDate, strLinkEndDate, StrMonthly As String
         Dim MonthEndDate, EndDate As Date
         Dim DateTo As String
-        Dim SubGroupValue As String
+        Dim NewGroupDayValue As String
         Dim ValueTotalPay, ValueTotalReturnPay, ValueTotalPayToDate, ValueTotalReturnPayToDate, ValueCCMoney, ValueReturn, ValueReturnToDate As String
         Dim ValueMiscalcu, ValueService, ValueVAT, ValueGrandTotal As String
         Dim ValueMiscalcuToDate, ValueServiceToDate, ValueVATToDate, ValueGrandTotalToDate As String
@@ -206,7 +206,7 @@ Public Class stReports
                 If dtGroups.Rows(intGroup).Item("GroupID") = 1 Or dtGroups.Rows(intGroup).Item("GroupID") = 3 Or dtGroups.Rows(intGroup).Item("GroupID") = 5 Then
                     dtData = objDB.List("select SUM(TotalSale) As TotalSale,SaleDay,SaleMonth,SaleYear from DummyMonthlySummarySale_" + StaffID.ToString() + " where  ProductNewGroupCode='" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "' AND ZoneID IN (" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + ") group by SaleDay,SaleMonth,SaleYear", objCnn)
                     TotalAmount = 0
-                    SubGroupValue = ""
+                    NewGroupDayValue = ""
                     NewGroupValue(intNewGroup) = ""
                     For intDay = 1 To intNumDayOfMonth
                         DayFilter = "SaleDay=" & intDay.ToString() & " AND SaleMonth=" & SelMonth.ToString() & " AND SaleYear=" & SelYear.ToString()
@@ -220,10 +220,10 @@ Public Class stReports
                                 TotalAmount = 0
                             End If
                         End If
-                        SubGroupValue = SubGroupValue & ",'" & Format(SubTotalAmount, "##,##0.00;(##,##0.00)") & "'"
+                        NewGroupDayValue = NewGroupDayValue & ",'" & Format(SubTotalAmount, "##,##0.00;(##,##0.00)") & "'"
                         NewGroupValue(intNewGroup) = NewGroupValue(intNewGroup) & ",'" & Format(TotalAmount, "##,##0.00;(##,##0.00)") & "'"
                     Next
-                    strScript = "INSERT INTO " + TableName + " (ColumnName," + DayColumns + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + SubGroupValue + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
+                    strScript = "INSERT INTO " + TableName + " (ColumnName," + DayColumns + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + NewGroupDayValue + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
                     objDB.sqlExecute(strScript, objCnn)
                 Else
                     strScript = "INSERT INTO " + TableName + " (ColumnName," + DayColumns + ",GroupID,GroupName,ZoneID,ZoneName,DataGroup,PropertyID,SubGroupID) values ('" + Replace(dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupName"), "'", "''") + "'" + NewGroupValue(intNewGroup) + "," + dtGroups.Rows(intGroup).Item("GroupID").ToString() + ",'" + Replace(dtGroups.Rows(intGroup).Item("ReportGroupName"), "'", "''") + "','" + dtGroups.Rows(intGroup).Item("ZoneID").ToString() + "','" + Replace(dtGroups.Rows(intGroup).Item("ZoneName"), "'", "''") + "','" + dtNewGroups.Rows(intNewGroup).Item("ProductNewGroupCode") + "',0," + dtNewGroups.Rows(intNewGroup).Item("SubGroupID").ToString() + ")"
